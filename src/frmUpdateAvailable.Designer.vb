@@ -1,0 +1,4 @@
+Partial Class frmUpdateAvailable
+    Inherits Form
+
+End Class
