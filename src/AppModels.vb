@@ -16,7 +16,25 @@ Public Enum OcrMode
     Plain
     Locate
     Tracked
+    Speed
 End Enum
+
+''' <summary>The Sync Assistant's steps, in the order of frmSyncAssistant's StepNames.</summary>
+Public Enum AssistStep
+    Session = 0
+    FindLine = 1
+    LinePosition = 2
+End Enum
+
+''' <summary>What EngineStopSync.FindAsync found: the offset and how far it can be trusted.</summary>
+Public Class EngineSyncResult
+    Public Property OffsetSeconds As Double
+    Public Property Confidence As EngineSyncConfidence
+    Public Property ErrorHz As Double
+    Public Property MatchedPoints As Integer
+    Public Property SessionStopSeconds As Double
+    Public Property VideoStopSeconds As Double
+End Class
 
 Public Enum OverlayAnchor
     TopLeft

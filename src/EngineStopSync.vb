@@ -362,29 +362,28 @@ Public NotInheritable Class EngineStopSync
             .RedirectStandardOutput = True,
             .RedirectStandardError = True}
         Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
-        ' ArgumentList passes each item without quoting. Invariant culture keeps a dot as the
-        ' decimal separator.
+        ' Each item is quoted as its own argument. Invariant culture keeps a dot as the decimal
+        ' separator.
         For Each a As String In New String() {"-hide_banner", "-loglevel", "error",
                                               "-ss", start.ToString("F3", inv), "-t", length.ToString("F3", inv),
                                               "-i", videoPath, "-vn", "-ac", "1", "-ar", SampleRate.ToString(inv),
                                               "-af", "highpass=f=15,lowpass=f=400",
                                               "-f", "s16le", "pipe:1"}
-            info.ArgumentList.Add(a)
+            info.Arguments &= OverlayExporter.Quote(a) & " "
         Next
         Using proc As Process = Process.Start(info)
             If proc Is Nothing Then Return Nothing
-            ' Kill takes the whole process tree. Errors are swallowed because the process may exit
-            ' between the check and the kill.
+            ' Errors are swallowed because the process may exit between the check and the kill.
             Using ctReg = ct.Register(Sub()
                                           Try
-                                              If Not proc.HasExited Then proc.Kill(True)
+                                              If Not proc.HasExited Then proc.Kill()
                                           Catch
                                           End Try
                                       End Sub)
                 ' Draining stderr keeps ffmpeg from stalling on a full pipe.
                 proc.StandardError.ReadToEndAsync()
                 Using ms As New IO.MemoryStream()
-                    Await proc.StandardOutput.BaseStream.CopyToAsync(ms, ct)
+                    Await proc.StandardOutput.BaseStream.CopyToAsync(ms, 81920, ct)
                     Await proc.WaitForExitAsync(ct)
                     Dim bytes As Byte() = ms.ToArray()
                     ' An odd trailing byte is dropped. s16le is little-endian, matching BlockCopy

@@ -78,7 +78,7 @@ Partial Public Class Form1
             If referenceSessionData IsNot Nothing AndAlso String.Equals(referenceSessionData.SourcePath, refSessionPath, StringComparison.OrdinalIgnoreCase) Then
                 refSessionData = referenceSessionData
             Else
-                refSessionData = Await Task.Run(Function() TelemetryParser.ParseFile(refSessionPath))
+                refSessionData = Await Task.Run(Function() XrkReader.ReadTelemetry(refSessionPath))
                 referenceSessionData = refSessionData
             End If
         End If
@@ -155,8 +155,8 @@ Partial Public Class Form1
         Dim prevStatusFore As Color = lblStatus.ForeColor
         SafeUpdateStatusLabel(lblStatus, "Loading telemetry...", Color.FromArgb(33, 150, 243), Color.White)
 
-        Dim sourceChans As List(Of OverlayChannel) = CurrentOverlayStyle().Channels.Clone()
-        Dim parsed As TelemetryData = Await Task.Run(Function() XrkReader.ParseFile(strFile, sourceChans))
+        Dim sourceChans As ChannelMapping = CurrentOverlayStyle().Channels.Clone()
+        Dim parsed As TelemetryData = Await Task.Run(Function() XrkReader.ReadTelemetry(strFile, sourceChans))
 
         ' The previous status is restored only if nothing else changed the label during the parse,
         ' so a newer message is not overwritten.

@@ -32,7 +32,7 @@ Partial Public Class Form1
         Using dlg As New frmReferenceLap(telemetryData, settings.ReferenceMode,
                                          settings.ReferenceSessionFile, settings.ReferenceLapNumber,
                                          referenceSessionData,
-                                         Function(w As Form) SelectSessionAsync(w, Nothing))
+                                         Function(w As Form) PickSessionAsync(Nothing, w))
             ' This matches the owner's TopMost so the dialog can't open behind a topmost window.
             dlg.TopMost = owner.TopMost
             saved = dlg.ShowDialog(owner) = DialogResult.OK
@@ -84,7 +84,8 @@ Partial Public Class Form1
         foundSession = Nothing
         sessionFilePath = SettingsStore.LoadVideoSettings(currentVideoPath).SessionFilePath
         If Not String.IsNullOrWhiteSpace(sessionFilePath) AndAlso File.Exists(sessionFilePath) Then
-            foundSession = Await Task.Run(Function() SessionsFolder.ReadSessionInfo(sessionFilePath))
+            foundSession = Await Task.Run(Function() If(Path.GetExtension(sessionFilePath).Equals(".csv", StringComparison.OrdinalIgnoreCase),
+                                                         CsvSessionReader.ReadSessionInfo(sessionFilePath), XrkReader.ReadSessionInfo(sessionFilePath)))
         End If
         ' Only a saved link counts as matched. A matched session skips both RaceStudio and the
         ' time search, and assistTitle is left as it was.
@@ -106,12 +107,12 @@ Partial Public Class Form1
         ' time, look for the session that was running at that time.
         If version = assistVersion AndAlso Not sessionMatched AndAlso recordingStarts.Count > 0 AndAlso
            Not (foundSession IsNot Nothing AndAlso
-                recordingStarts.Any(Function(started) DatesMatch(foundSession, started))) Then
+                recordingStarts.Any(Function(started) RanDuringVideo(foundSession, started))) Then
             Dim recordedAt = recordingStarts(0)
             ' Length can be zero or negative when unknown, so it is clamped to zero before use.
             Dim videoLength = TimeSpan.FromMilliseconds(Math.Max(0, mediaPlayer.Length))
             assistWindow.SetBody($"Looking for the session that was running at {recordedAt:h:mm tt} on {recordedAt:ddd d MMM}...")
-            Dim sessionsFound = Await Task.Run(Function() LogFinder.SessionsContaining(recordingStarts, videoLength))
+            Dim sessionsFound = Await Task.Run(Function() sessionFinder.FindByTime(recordingStarts, videoLength, RecordingSlack, TimeZoneShifts))
             ' With several sessions covering the recording time, only the first is used.
             If sessionsFound.Count > 0 Then foundSession = sessionsFound(0)
         End If
@@ -162,7 +163,7 @@ Partial Public Class Form1
             ' The channels and path are taken on the UI thread before the background read starts.
             Dim channels = CurrentOverlayStyle().Channels.Clone()
             Dim sourcePath = session.SourcePath
-            loaded = Await Task.Run(Function() TelemetryConverter.Convert(XrkReader.Read(sourcePath), channels))
+            loaded = Await Task.Run(Function() XrkReader.ReadTelemetry(sourcePath, channels))
         End If
 
         ' Same guard as in AssistShowSession: a load that finishes after the step changed is

@@ -227,6 +227,21 @@ Partial Public Class Form1
         Return starts(0)
     End Function
 
+    ' Starts reading the current video's embedded recording time, once per video, and waits for
+    ' it. A failed read leaves no time.
+    Private Async Function EmbeddedTimeAsync() As Task
+        If String.IsNullOrEmpty(currentVideoPath) Then Return
+        If embeddedTimeTask Is Nothing OrElse embeddedTimePath <> currentVideoPath Then
+            Dim path = currentVideoPath
+            embeddedTimePath = path
+            embeddedTimeTask = Task.Run(Function() OverlayExporter.EmbeddedCreationTime(path))
+        End If
+        Try
+            Await embeddedTimeTask
+        Catch
+        End Try
+    End Function
+
     Private Function VideoRecordedStarts() As List(Of DateTime)
         If String.IsNullOrEmpty(currentVideoPath) Then Return New List(Of DateTime)()
         Dim saved As DateTime? = Nothing
@@ -237,7 +252,7 @@ Partial Public Class Form1
         Dim embedded As DateTime? = Nothing
         ' The embedded time is used only if its background read was for this same file and has
         ' already finished, so this never waits on it or takes another video's time.
-        If embeddedTimeTask IsNot Nothing AndAlso embeddedTimePath = currentVideoPath AndAlso embeddedTimeTask.IsCompletedSuccessfully Then
+        If embeddedTimeTask IsNot Nothing AndAlso embeddedTimePath = currentVideoPath AndAlso embeddedTimeTask.Status = TaskStatus.RanToCompletion Then
             embedded = embeddedTimeTask.Result
         End If
         Dim modified As DateTime? = Nothing
@@ -265,6 +280,26 @@ Partial Public Class Form1
             Return
         End If
         AssistShowLinePosition()
+    End Sub
+
+    Private Sub AssistConfirmSession(session As SessionInfo)
+        Throw New NotImplementedException("AssistConfirmSession: issue 7")
+    End Sub
+
+    Private Sub AssistShowFindLine()
+        Throw New NotImplementedException("AssistShowFindLine: issue 7")
+    End Sub
+
+    Private Sub AssistShowLinePosition()
+        Throw New NotImplementedException("AssistShowLinePosition: issue 7")
+    End Sub
+
+    Private Sub AssistShowTypeIn()
+        Throw New NotImplementedException("AssistShowTypeIn: issue 7")
+    End Sub
+
+    Private Sub AssistShowDone(justSaved As Boolean)
+        Throw New NotImplementedException("AssistShowDone: issue 7")
     End Sub
 
     Private Function TrackName() As String

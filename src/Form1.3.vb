@@ -74,13 +74,10 @@ Partial Public Class Form1
         SettingsStore.SaveUpdateSettings(s)
     End Sub
 
-    Private WithEvents mnuAutoUpdates As ToolStripMenuItem
 #End Region
 
 #Region "Top Buttons"
 
-    Private WithEvents btnSelectRegion As Button
-    Private WithEvents btnSetSync As Button
 
 #End Region
 
@@ -98,17 +95,13 @@ Partial Public Class Form1
 
 #Region "Menu"
 
-    Private WithEvents mnuHelp As ToolStripMenuItem
-    Private WithEvents mnuAbout As ToolStripMenuItem
 
 #End Region
 
 #Region "Form controls"
-    Private WithEvents lapTicks As LapTickStrip
 #End Region
 
 #Region "Video controls"
-    Private mediaPlayer As LibVLCSharp.Shared.MediaPlayer
 #End Region
 
 #Region "OCR Debug"
@@ -172,8 +165,6 @@ Partial Public Class Form1
 
 #Region "Telemetry"
 
-    Private WithEvents mnuLoadTelemetry As ToolStripMenuItem
-    Private WithEvents mnuToggleTelemetry As ToolStripMenuItem
 
     Private Sub mnuLoadTelemetry_Click(sender As Object, e As EventArgs) Handles mnuLoadTelemetry.Click
         Dim defaultDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "AIM Data")
@@ -331,7 +322,7 @@ Partial Public Class Form1
             End If
         End If
 
-        Dim fastest As FastestLapInfo = ReferenceLap.FindFastestLap(telemetryData)
+        Dim fastest As Integer = ReferenceLap.FindFastestLap(telemetryData)
         ' The strip may be updated from a non-UI thread, so the assignment is marshalled. The
         ' fastest lap is set even when there are no marks.
         If lapTicks.InvokeRequired Then

@@ -20,10 +20,11 @@ Partial Public Class Form1
 
     ' Telemetry & Race Studio Integration
     Private ReadOnly raceStudio As New RaceStudioWindow()
+    Private ReadOnly sessionFinder As New SessionFinder(Rs3Settings.Load())
     ''' <summary>
     ''' At 200 ms per tick the capture timer fires five times a second.
     ''' </summary>
-    Private ReadOnly captureTimer As New System.Windows.Forms.Timer With {.Interval = 200}
+    Private WithEvents captureTimer As New System.Windows.Forms.Timer With {.Interval = 200}
     Private captureBlocked As Boolean = False
     Private lastImageFingerprint As Integer = 0
     Private lastOcrRawText As String = ""
@@ -67,11 +68,11 @@ Partial Public Class Form1
 
     ' Telemetry overlay (Workstream 5)
     Private telemetryOverlayVisible As Boolean = False
-    Private mnuLoadTelemetry As New ToolStripMenuItem("Load Telemetry CSV...")
-    Private mnuToggleTelemetry As New ToolStripMenuItem("Show Telemetry Overlay")
-    Private mnuLinkSession As New ToolStripMenuItem("Link Video to Session...")
-    Private mnuExportOverlay As New ToolStripMenuItem("Export Video...")
-    Private mnuOverlaySettings As New ToolStripMenuItem("Overlay Settings...")
+    Private WithEvents mnuLoadTelemetry As New ToolStripMenuItem("Load Telemetry CSV...")
+    Private WithEvents mnuToggleTelemetry As New ToolStripMenuItem("Show Telemetry Overlay")
+    Private WithEvents mnuLinkSession As New ToolStripMenuItem("Link Video to Session...")
+    Private WithEvents mnuExportOverlay As New ToolStripMenuItem("Export Video...")
+    Private WithEvents mnuOverlaySettings As New ToolStripMenuItem("Overlay Settings...")
     Private exportInProgress As Boolean = False
     Private linkingInProgress As Boolean = False
     Private indexRunning As Boolean = False
@@ -89,7 +90,7 @@ Partial Public Class Form1
 
     ' Crash fix:
 
-    Private lapTicks As New LapTickStrip With {.Height = 9}
+    Private WithEvents lapTicks As New LapTickStrip With {.Height = 9}
     Private isScrubbing As Boolean = False
     ''' <summary>
     ''' This starts at -1, which is outside the range of real millisecond positions.
@@ -103,8 +104,8 @@ Partial Public Class Form1
     Private WithEvents btnNextFrame As New Button()
     Private WithEvents btnMinus1s As New Button()
     Private WithEvents btnPlus1s As New Button()
-    Private btnSelectRegion As New Button()
-    Private btnSetSync As New Button()
+    Private WithEvents btnSelectRegion As New Button()
+    Private WithEvents btnSetSync As New Button()
     Private WithEvents btnToggleSync As New Button()
     Private WithEvents btnToggleTelemetry As New Button()
     Private WithEvents btnToggleTopMost As New Button()
@@ -117,29 +118,29 @@ Partial Public Class Form1
     .BorderStyle = BorderStyle.None}
     Private WithEvents btnMore As New Button()
     Private moreMenu As New ContextMenuStrip() ' "Kebab" style menu
-    Private mnuPlaybackSpeed As New ToolStripMenuItem("Playback Speed")
-    Private mnuSpeedSuperSlow As New ToolStripMenuItem("Super Slow (0.2x)")
-    Private mnuSpeedSlow As New ToolStripMenuItem("Slow (0.5x)")
-    Private mnuSpeedNormal As New ToolStripMenuItem("Normal (1.0x)")
-    Private mnuSpeedFast As New ToolStripMenuItem("Fast (1.5x)")
-    Private mnuSpeedVeryFast As New ToolStripMenuItem("Very Fast (2.0x)")
-    Private mnuHideControls As New ToolStripMenuItem("Hide / Show Controls")
-    Private mnuHelp As New ToolStripMenuItem("Help")
-    Private mnuShortcuts As New ToolStripMenuItem("Keyboard Shortcuts")
-    Private mnuAbout As New ToolStripMenuItem("About TalvaLin")
-    Private mnuLicence As New ToolStripMenuItem("Activate / Change Licence")
-    Private mnuCheckUpdates As New ToolStripMenuItem("Check for Updates...")
+    Private WithEvents mnuPlaybackSpeed As New ToolStripMenuItem("Playback Speed")
+    Private WithEvents mnuSpeedSuperSlow As New ToolStripMenuItem("Super Slow (0.2x)")
+    Private WithEvents mnuSpeedSlow As New ToolStripMenuItem("Slow (0.5x)")
+    Private WithEvents mnuSpeedNormal As New ToolStripMenuItem("Normal (1.0x)")
+    Private WithEvents mnuSpeedFast As New ToolStripMenuItem("Fast (1.5x)")
+    Private WithEvents mnuSpeedVeryFast As New ToolStripMenuItem("Very Fast (2.0x)")
+    Private WithEvents mnuHideControls As New ToolStripMenuItem("Hide / Show Controls")
+    Private WithEvents mnuHelp As New ToolStripMenuItem("Help")
+    Private WithEvents mnuShortcuts As New ToolStripMenuItem("Keyboard Shortcuts")
+    Private WithEvents mnuAbout As New ToolStripMenuItem("About TalvaLin")
+    Private WithEvents mnuLicence As New ToolStripMenuItem("Activate / Change Licence")
+    Private WithEvents mnuCheckUpdates As New ToolStripMenuItem("Check for Updates...")
     ''' <summary>
     ''' Automatic update checks start switched on, and clicking the item flips its own check mark.
     ''' </summary>
-    Private mnuAutoUpdates As New ToolStripMenuItem("Check for updates automatically") With {
+    Private WithEvents mnuAutoUpdates As New ToolStripMenuItem("Check for updates automatically") With {
         .CheckOnClick = True, .Checked = True}
-    Private mnuWebsite As New ToolStripMenuItem("Visit Website")
+    Private WithEvents mnuWebsite As New ToolStripMenuItem("Visit Website")
     ''' <summary>
     ''' The slider uses a fixed 0–1000 scale whatever the video length is, so one step is a
     ''' thousandth of that scale.
     ''' </summary>
-    Private tbarVidPos As New TrackBar With {
+    Private WithEvents tbarVidPos As New TrackBar With {
     .Minimum = 0, .Maximum = 1000, .TickFrequency = 100,
     .LargeChange = 1, .SmallChange = 1}
     Private pnlSeek As New Panel With {
@@ -257,7 +258,7 @@ Partial Public Class Form1
         pnlSeek.Controls.Add(tbarVidPos)
         pnlSeek.Controls.Add(lapTicks)
         AddHandler pnlSeek.Resize, Sub()
-                                       OnSeekPanelResize()
+                                       LayoutSeekPanel()
                                    End Sub
         bottomRow.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
         bottomRow.Controls.Add(pnlSeek, 1, 0)

@@ -26,8 +26,8 @@ Partial Public Class Form1
             "This can take a little while on a long video.")
         assistWindow.SetBack(Sub() CancelEngineFind(version))
 
-        Dim rpms = data.Samples.Select(Function(s) s.RpmOrNull).ToArray()
-        Dim speeds = data.Samples.Select(Function(s) s.SpeedKmh).ToArray()
+        Dim rpmTimes = data.Samples.Select(Function(s) s.Time).ToArray()
+        Dim rpmValues = data.Samples.Select(Function(s) CDbl(s.RPM)).ToArray()
         Dim videoPath = currentVideoPath
         ' The player length is in milliseconds, for example 754300 becomes 754.3 s.
         Dim videoLength = mediaPlayer.Length / 1000.0
@@ -36,7 +36,7 @@ Partial Public Class Form1
         Try
             ' Progress is reported from a background thread. Invoke moves each update onto the UI
             ' thread, and the version lets stale updates be ignored.
-            found = Await EngineStopSync.FindAsync(ffmpeg, videoPath, videoLength, rpms, speeds,
+            found = Await EngineStopSync.FindAsync(ffmpeg, videoPath, videoLength, rpmTimes, rpmValues,
                                                    Sub(progress) Me.Invoke(Sub() AssistSetEngineNote(version, progress)),
                                                    cts.Token)
         Catch ex As OperationCanceledException
@@ -72,6 +72,19 @@ Partial Public Class Form1
         End If
         assistJumpDone = False
         AssistShowFindLine()
+    End Sub
+
+    ' Back from the engine search: stops it and returns to finding the line.
+    Private Sub CancelEngineFind(version As Integer)
+        If version <> assistVersion Then Return
+        assistEngineCts?.Cancel()
+        AssistShowFindLine()
+    End Sub
+
+    ' Shows the engine search's progress while its step is still showing.
+    Private Sub AssistSetEngineNote(version As Integer, progress As String)
+        If version <> assistVersion Then Return
+        assistWindow.SetChecks(progress)
     End Sub
 
     ' Keeps checking Race Studio's cursor position while this step is showing,
@@ -252,7 +265,7 @@ Partial Public Class Form1
             If fingerprint = lastImageFingerprint Then Return Nothing
             lastImageFingerprint = fingerprint
             Dim reader = ocrReader
-            Return Await Task.Run(Function() reader.ReadTelemetry(image, mode))
+            Return Await Task.Run(Function() reader.Read(image, region, mode))
         End Using
     End Function
 End Class

@@ -138,7 +138,7 @@ Partial Public Class Form1
             WindowPlacement.ShowOver(progress, Me)
             ' Progress(Of T) posts to the context it was created on, here the UI thread, so the
             ' dialog is updated safely.
-            Dim tickProgress = New Progress(Of Double)(Sub(percent) progress.ReportProgress(percent))
+            Dim tickProgress = New Progress(Of Double)(Sub(percent) progress.SetProgress(percent))
             Try
                 errorMessage = Await OverlayExporter.ExportAsync(opts, tickProgress, cts.Token)
             Catch ex As Exception
@@ -164,6 +164,13 @@ Partial Public Class Form1
                             ExportTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If
     End Function
+
+    ' Shows the settings dialog's working style on the overlay while it is open.
+    Private Sub PreviewOverlayStyle(updated As OverlaySettings)
+        overlayStyle = updated
+        PositionTelemetryOverlay()
+        UpdateTelemetryOverlay(Nothing)
+    End Sub
 
     Private Async Sub ShowOverlaySettings()
         ' This is a snapshot of the style before editing. The dialog gets its own clone, so
@@ -216,7 +223,7 @@ Partial Public Class Form1
                 Dim channels = CurrentOverlayStyle().Channels.Clone()
                 ' Re-extract the telemetry channels on the thread pool so the UI stays
                 ' responsive during the rebuild.
-                Dim loaded = Await Task.Run(Function() XrkReader.Extract(sourcePath, channels))
+                Dim loaded = Await Task.Run(Function() XrkReader.ReadTelemetry(sourcePath, channels))
                 ' A failed extract returns Nothing and keeps the telemetry already loaded.
                 If loaded IsNot Nothing Then
                     telemetryData = loaded

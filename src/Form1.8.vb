@@ -45,7 +45,7 @@ Partial Public Class Form1
             End If
             ' The start is moved to a key frame, which is searched for on a worker thread.
             ShowVideoStatus("Finding the cut point...", 2000)
-            Dim keepFrom = Await Task.Run(Function() OnTheMoveKeyFrame(sourcePath, playheadSeconds, newerKeyFrame:=False))
+            Dim keepFrom = Await Task.Run(Function() OverlayExporter.KeyframeAtOrBefore(sourcePath, playheadSeconds))
             trimTo = keepFrom
             ' The search ran without blocking the window, so another video may have been opened
             ' meanwhile.
@@ -142,7 +142,7 @@ Partial Public Class Form1
                     ' until the window closes. Larger values are read as seconds reached, e.g.
                     ' 0.42 shows 42%, 95.5 shows "00:01:35.50".
                     If value < 2 Then
-                        progress.SetProgress(CInt(Math.Min(99, Math.Max(0, value * 100))))
+                        progress.SetProgress(Math.Min(0.99, Math.Max(0, value)))
                     Else
                         Dim so = TimeSpan.FromSeconds(value)
                         ' The "hh" format wraps at 24 hours, so from a day on the whole hours are
@@ -150,7 +150,7 @@ Partial Public Class Form1
                         progress.SetResultsLine(If(so.TotalHours < 24,
                                                    so.ToString("hh\:mm\:ss\.ff"),
                                                    CInt(Math.Floor(so.TotalHours)) & so.ToString("\:mm\:ss\.ff")))
-                        progress.SetProgress(99)
+                        progress.SetProgress(0.99)
                     End If
                 End Sub)
             Try

@@ -73,7 +73,7 @@ Partial Public Class Form1
             ' finishes with it.
             Using sessionsPanel
                 'RunOcr here - we already have a panel
-                activeSessions = Await Task.Run(Function() ocr.GetActiveSession(sessionsPanel))
+                activeSessions = Await Task.Run(Function() LoadedSessionsReader.Read(sessionsPanel, ocr))
             End Using
             Dim activeOnly = activeSessions.Where(Function(l) l.IsActive).ToList()
             ' Zero or several active rows are ambiguous, so nothing is returned.
@@ -88,7 +88,7 @@ Partial Public Class Form1
                 }
         End If
 
-        Dim matches = Await Task.Run(Function() DeltaComputer.FindMatchingSessions(searchTitle))
+        Dim matches = Await Task.Run(Function() sessionFinder.Find(searchTitle))
         ' A first match without crossings is treated as no match.
         If matches.Count = 0 OrElse matches(0).Info.Crossings.Count = 0 Then Return Nothing
         ' When the title had no time, a tie between the first two entries on both name and time
@@ -133,11 +133,11 @@ Partial Public Class Form1
         Dim titleHint = If(title, New Rs3SessionTitle() With {.Track = "", .Start = Nothing})
         SafeUpdateStatusLabel(lblStatus, "Finding sessions...",
             Color.FromArgb(33, 150, 243), Color.White)
-        Dim sessions = Await Task.Run(Function() ListSessions(titleHint))
+        Dim sessions = Await Task.Run(Function() sessionFinder.FindAtTrack(titleHint, frmPickSession.FirstBatch))
         ' load the embedded time, then show the dialog
         Await EmbeddedTimeAsync()
         Dim vidStart = VideoRecordedStart()
-        Dim loadSessions As New frmPickSession.SessionLoader(Function() LoadSessionsWithImage(titleHint))
+        Dim loadSessions As New frmPickSession.SessionLoader(AddressOf sessionFinder.Search)
         ' reset status label
         SafeUpdateStatusLabel(lblStatus, "", Color.LightGray, Color.DarkGray)
         Using frm As New frmPickSession(sessions, If(title Is Nothing, "", title.Track), loadSessions, vidStart)

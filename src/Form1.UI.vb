@@ -229,7 +229,7 @@ Partial Public Class Form1
 
         ' Leading edge: seek immediately for a responsive click-to-seek, then
         ' coalesce repeats (view-locked seeks are expensive) via a throttle window.
-        If Environment.TickCount64 - lastSeekTick >= 120 Then
+        If Environment.TickCount - lastSeekTick >= 120 Then
             PerformPendingSeek()
             Return
         End If
@@ -246,7 +246,7 @@ Partial Public Class Form1
                                                seekTimer.Stop()
                                                Return
                                            End If
-                                           If Environment.TickCount64 - lastSeekTick >= 120 Then
+                                           If Environment.TickCount - lastSeekTick >= 120 Then
                                                PerformPendingSeek()
                                                seekTimer.Stop()
                                            End If
@@ -262,7 +262,7 @@ Partial Public Class Form1
             ' rather than retried on the next tick.
             pendingSeekMs = -1
             ' The throttle window starts when the seek is issued, not when the player finishes it.
-            lastSeekTick = Environment.TickCount64
+            lastSeekTick = Environment.TickCount
             Try
                 mediaPlayer.Time = targetMs
             Catch
@@ -271,6 +271,10 @@ Partial Public Class Form1
     End Sub
 
     Private Sub tbarVidPos_MouseUp(sender As Object, e As MouseEventArgs) Handles tbarVidPos.MouseUp
+        EndSeek()
+    End Sub
+
+    Private Sub EndSeek()
         isScrubbing = False
         ' Releasing the mouse flushes any throttled seek, so the final position does not wait for
         ' the timer.
@@ -466,6 +470,15 @@ Partial Public Class Form1
             Exit Sub
         End If
         AdjustWindowRatio()
+    End Sub
+
+    Private Sub OnVideoViewSizeChanged()
+        PositionControlsTogglePic()
+        PositionTelemetryOverlay()
+    End Sub
+
+    Private Sub OnVideoViewLocationChanged()
+        PositionTelemetryOverlay()
     End Sub
 
     Protected Overrides Sub OnLocationChanged(e As EventArgs)

@@ -42,11 +42,9 @@ Partial Public Class Form1
     Private ReadOnly videoView As VideoView
     Private ReadOnly pnlControls As Panel
     Private ReadOnly topRow As FlowLayoutPanel
-    Private WithEvents tbarVidPos As TrackBar
     Private libVLC As LibVLCSharp.Shared.LibVLC
     Private mediaPlayer As LibVLCSharp.Shared.MediaPlayer
     Private ocrReader As OcrReader
-    Private WithEvents captureTimer As System.Windows.Forms.Timer
     Private lastCapturedBmp As Bitmap
     Private lastSessTMs As Long?
     Private lastOcrReadAt As Date?
@@ -67,6 +65,19 @@ Partial Public Class Form1
     <DllImport("user32.dll")>
     Private Shared Function SetWindowPos(hWnd As IntPtr, insertAfter As IntPtr, x As Integer, y As Integer, cx As Integer, cy As Integer, flags As UInteger) As Boolean
     End Function
+
+    ' SHFILEOPSTRUCTW, as SHFileOperation takes it.
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
+    Private Structure ShFileOpStruct
+        Public hwnd As IntPtr
+        Public wFunc As Integer
+        <MarshalAs(UnmanagedType.LPWStr)> Public pFrom As String
+        <MarshalAs(UnmanagedType.LPWStr)> Public pTo As String
+        Public fFlags As Short
+        <MarshalAs(UnmanagedType.Bool)> Public fAnyOperationsAborted As Boolean
+        Public hNameMappings As IntPtr
+        <MarshalAs(UnmanagedType.LPWStr)> Public lpszProgressTitle As String
+    End Structure
 
     <DllImport("shell32.dll", CharSet:=CharSet.Unicode)>
     Private Shared Function SHFileOperation(ByRef op As ShFileOpStruct) As Integer
@@ -100,6 +111,16 @@ Partial Public Class Form1
             HideTelemetryOverlay()
         End If
     End Sub
+
+    Private Sub RestoreDisplayedOverlayAfterPreview()
+        ShowTelemetryOverlay()
+    End Sub
+
+    ' The player's position in seconds of the video, which the export dialog offsets itself.
+    Private Function GetSyncedVideoPositionSeconds() As Double
+        If mediaPlayer Is Nothing OrElse mediaPlayer.Length <= 0 Then Return 0
+        Return mediaPlayer.Time / 1000.0
+    End Function
 
 #End Region
 
@@ -461,6 +482,14 @@ Partial Public Class Form1
                                                                     .Priority = Threading.ThreadPriority.BelowNormal,
                                                                     .Name = "Session indexer"}
         t.Start()
+    End Sub
+
+    Private Sub IndexLoop(token As CancellationToken)
+        Try
+            sessionFinder.IndexRecent(IndexDays, token)
+        Finally
+            indexRunning = False
+        End Try
     End Sub
 
 

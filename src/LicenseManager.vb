@@ -28,7 +28,7 @@ Public Module LicenseManager
             Environment.OSVersion.VersionString
 
         Using sha As SHA256 = SHA256.Create()
-            Dim bytes = sha.ComputeHash(Text.Encoding.UTF8.GetBytes(raw))
+            Dim bytes = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(raw))
             ' SHA-256 gives 32 bytes, so this is always 64 uppercase hex characters with the
             ' dashes removed.
             Return BitConverter.ToString(bytes).Replace("-", "")
@@ -149,7 +149,7 @@ Public Module LicenseManager
         Using http As New HttpClient()
             http.Timeout = TimeSpan.FromSeconds(10)
 
-            Using content As New StringContent(json, Text.Encoding.UTF8, "application/json")
+            Using content As New StringContent(json, System.Text.Encoding.UTF8, "application/json")
 
                 ' A non-success status with a body is still parsed as JSON. The status code is
                 ' used only when the body is empty. Parse and network exceptions reach the caller.

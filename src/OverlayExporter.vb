@@ -231,7 +231,7 @@ Public NotInheritable Class OverlayExporter
         End Using
     End Function
 
-    Private Shared Function Quote(path As String) As String
+    Friend Shared Function Quote(path As String) As String
         ' Embedded quotes are escaped with a backslash, as the Windows argument parser
         ' expects.
         Return """" & path.Replace("""", "\""") & """"

@@ -109,8 +109,8 @@ Public NotInheritable Class SatelliteTiles
     Private Shared Function KeyFor(provider As MapProvider) As String
         Dim local = LocalKey(provider)
         If local <> "" Then Return local
-        Dim manifestKey = ManifestKey(provider)
-        If manifestKey <> "" Then Return manifestKey
+        Dim fromManifest = ManifestKey(provider)
+        If fromManifest <> "" Then Return fromManifest
         ' Both fallbacks are empty, so with no file or manifest key the provider is
         ' unavailable.
         Return If(provider = MapProvider.Google, GoogleKey, EsriKey)
@@ -236,7 +236,8 @@ Public NotInheritable Class SatelliteTiles
                                 ' ignored and the in-memory manifest is still used.
                                 Dim temp = CachePath() & ".tmp"
                                 IO.File.WriteAllText(temp, JsonSerializer.Serialize(updated))
-                                IO.File.Move(temp, CachePath(), True)
+                                IO.File.Delete(CachePath())
+                                IO.File.Move(temp, CachePath())
                             Catch
                             End Try
                         End SyncLock
@@ -344,7 +345,7 @@ Public NotInheritable Class SatelliteTiles
         ' Only short JSON or text bodies are scanned, so image bytes are never decoded as
         ' text. A missing content type skips the scan.
         If contentType IsNot Nothing AndAlso (contentType.Contains("json") OrElse contentType.Contains("text")) AndAlso body.Length < 4096 Then
-            Dim reply = Text.Encoding.UTF8.GetString(body)
+            Dim reply = System.Text.Encoding.UTF8.GetString(body)
             Return reply.Contains("""code"":498") OrElse reply.Contains("""code"":499") OrElse reply.Contains("""code"":401") OrElse reply.Contains("""code"":403") OrElse reply.IndexOf("token", StringComparison.OrdinalIgnoreCase) >= 0
         End If
         Return False
@@ -475,7 +476,7 @@ Public NotInheritable Class SatelliteTiles
         End Try
 
         Dim body = "{""mapType"":""satellite"",""language"":""en-US"",""region"":""" & region & """}"
-        Using content As New Net.Http.StringContent(body, Text.Encoding.UTF8, "application/json")
+        Using content As New Net.Http.StringContent(body, System.Text.Encoding.UTF8, "application/json")
             Using response = Await Http.PostAsync("https://tile.googleapis.com/v1/createSession?key=" & Uri.EscapeDataString(KeyFor(MapProvider.Google)), content)
                 response.EnsureSuccessStatusCode()
                 Using document = JsonDocument.Parse(Await response.Content.ReadAsStringAsync())

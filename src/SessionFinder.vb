@@ -341,8 +341,8 @@ Public Class SessionFinder
     ' ----- free-text search (no date/track assumption) -------------------------
 
     ''' <summary>Full-archive free-text search. Enumerates every telemetry file
-    ''' under the root with <c>EnumerationOptions</c> (recursive, skipping
-    ''' inaccessible folders), keeps those whose paths contain every query
+    ''' under the root (recursive; an inaccessible folder ends the walk),
+    ''' keeps those whose paths contain every query
     ''' word, and reads each hit for its real start time, newest first.
     ''' Runs on a background thread —  keep <paramref name="progress"/> cheap.</summary>
     Public Function Search(query As String, maxResults As Integer,
@@ -389,10 +389,8 @@ Public Class SessionFinder
 
     Private Function CollectEverywhere(root As String) As List(Of Candidate)
         Dim byBase As New Dictionary(Of String, Candidate)(StringComparer.OrdinalIgnoreCase)
-        Dim opts As New IO.EnumerationOptions() With {
-            .RecurseSubdirectories = True, .IgnoreInaccessible = True}
         Try
-            For Each path In IO.Directory.EnumerateFiles(root, "*", opts)
+            For Each path In IO.Directory.EnumerateFiles(root, "*", IO.SearchOption.AllDirectories)
                 Dim ext = IO.Path.GetExtension(path).ToLowerInvariant()
                 Select Case ext
                     Case ".xrk", ".xrz", ".csv"

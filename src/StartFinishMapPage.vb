@@ -45,7 +45,7 @@ Partial Public Class StartFinishMapPage
 
         ' Size the chrome to the screen's scale, so it is not too small on a
         ' high-DPI monitor.
-        Dim S = Function(px As Integer) CInt(px * DeviceDpi / 96)
+        Dim S = Function(px As Integer) CInt(px * DeviceDpiOf(Me) / 96)
         ' S scales design pixels by the monitor DPI, for example S(40) at 144 DPI gives 60.
         toolbar.Height = S(40)
         toolbar.Padding = New Padding(0, 0, 0, S(6))

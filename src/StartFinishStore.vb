@@ -82,7 +82,8 @@ Public Module StartFinishStore
             found = False
         End Try
         ' Failures and misses are cached as well, so they are not retried until the next Save.
-        MarkCache.AddOrUpdate(data, Tuple.Create(version, found, lat, lon))
+        MarkCache.Remove(data)
+        MarkCache.Add(data, Tuple.Create(version, found, lat, lon))
         Return found
     End Function
 

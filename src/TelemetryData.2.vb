@@ -252,7 +252,7 @@ Public Class TelemetryData
         Return -1
     End Function
 
-    Private Shared Function ParseDouble(parts As String(), idx As Integer) As Double
+    Friend Shared Function ParseDouble(parts As String(), idx As Integer) As Double
         ' An absent column (-1) or a short row reads as 0 rather than failing the load.
         If idx < 0 OrElse idx >= parts.Length Then Return 0
         Dim d As Double
@@ -264,7 +264,7 @@ Public Class TelemetryData
     ''' Quote characters only toggle the in-field state and are never kept. A doubled quote
     ''' toggles twice and adds nothing, and a comma inside quotes stays in the field.
     ''' </summary>
-    Private Shared Function SplitCsvLine(line As String) As String()
+    Friend Shared Function SplitCsvLine(line As String) As String()
         Dim fields As New List(Of String)()
         Dim sb As New System.Text.StringBuilder()
         Dim inQuotes As Boolean = False

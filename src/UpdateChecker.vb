@@ -98,7 +98,7 @@ Public Module UpdateChecker
                     ' Only a strictly newer version is UpAvailable. An equal or older remote
                     ' version counts as UpToDate.
                     Dim available As Boolean = latest > CurrentVersion()
-                    Return New UpdateResult() With {.Status = If(available, UpdateStatus.UpAvailable, UpdateStatus.UpToDate), .Info = info}
+                    Return New UpdateResult() With {.Status = If(available, UpdateStatus.Newer, UpdateStatus.UpToDate), .Info = info}
                 End If
 
                 Return New UpdateResult() With {.Status = UpdateStatus.Failed}

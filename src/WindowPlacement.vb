@@ -30,4 +30,16 @@ Public Module WindowPlacement
         f.Location = New System.Drawing.Point(x, y)
     End Sub
 
+    ''' <summary>
+    ''' <c>Control.DeviceDpi</c> where the framework has it; Mono's forms lack it, so there the
+    ''' screen's DPI is used.
+    ''' </summary>
+    Public Function DeviceDpiOf(c As System.Windows.Forms.Control) As Integer
+        Dim p = GetType(System.Windows.Forms.Control).GetProperty("DeviceDpi")
+        If p IsNot Nothing Then Return CInt(p.GetValue(c))
+        Using g = System.Drawing.Graphics.FromHwnd(IntPtr.Zero)
+            Return CInt(g.DpiX)
+        End Using
+    End Function
+
 End Module

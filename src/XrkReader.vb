@@ -98,7 +98,7 @@ Partial Public NotInheritable Class XrkReader
             Try
                 ' The copy keeps the original extension.
                 If ext = ".xrz" OrElse path.Any(Function(c) c > ChrW(127)) Then
-                    tempDir = IO.Directory.CreateTempSubdirectory("talvalin_").FullName
+                    tempDir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "talvalin_" & Guid.NewGuid().ToString("N"))).FullName
                     nativePath = IO.Path.Combine(tempDir, "session" & ext)
                     IO.File.Copy(path, nativePath, True)
                 End If
@@ -334,6 +334,37 @@ Partial Public NotInheritable Class XrkReader
             Next
         Next
         Return channels
+    End Function
+
+    Private Shared Function ReadOpenFile(f As Integer, path As String) As SessionInfo
+        Dim info As New SessionInfo With {
+            .SourcePath = path,
+            .SourceKind = IO.Path.GetExtension(path).TrimStart("."c).ToUpperInvariant(),
+            .Track = XrkNative.Text(XrkNative.get_track_name(f)).Trim(),
+            .Vehicle = XrkNative.Text(XrkNative.get_vehicle_name(f)).Trim(),
+            .Racer = XrkNative.Text(XrkNative.get_racer_name(f)).Trim(),
+            .Championship = XrkNative.Text(XrkNative.get_championship_name(f)).Trim(),
+            .SessionType = XrkNative.Text(XrkNative.get_session_type_name(f)).Trim()
+        }
+        ' Nine ints in C tm order: sec, min, hour, mday, mon (0-based), year - 1900, ... in the
+        ' logger's local time. No date leaves StartTime at MinValue, which the finders drop.
+        Dim p = XrkNative.get_date_and_time(f)
+        If p <> IntPtr.Zero Then
+            Dim tm(8) As Integer
+            Runtime.InteropServices.Marshal.Copy(p, tm, 0, 9)
+            info.StartTime = New DateTime(tm(5) + 1900, tm(4) + 1, tm(3), tm(2), tm(1), tm(0), DateTimeKind.Local)
+            info.StartTimeHasSeconds = True
+        End If
+        Dim duration As Double
+        If XrkNative.get_session_duration(f, duration) > 0 Then info.DurationSeconds = duration
+        For i = 0 To XrkNative.get_laps_count(f) - 1
+            Dim start, length As Double
+            If XrkNative.get_lap_info(f, i, start, length) <= 0 Then Continue For
+            info.Laps.Add(New LapInfo With {.Index = i, .StartSeconds = start, .DurationSeconds = length})
+            ' Lap 0 is the out-lap from the pits; every later lap starts at a start/finish crossing.
+            If i > 0 Then info.Crossings.Add(start)
+        Next
+        Return info
     End Function
 
     ' A channel chosen by automatic detection or exact user selection.

@@ -130,7 +130,7 @@ Public Class frmExportDone
         AddHandler Load, Sub()
                              ' Spacing scales with the monitor DPI. At 96 DPI pad is 14 and
                              ' half a pad is 7; at 144 DPI pad is 21 and half a pad is 10.
-                             Dim pad As Integer = CInt(14 * DeviceDpi / 96.0)
+                             Dim pad As Integer = CInt(14 * DeviceDpiOf(Me) / 96.0)
                              Dim x0 As Integer = lblTitle.Left
                              lblDetails.Top = lblTitle.Bottom + pad \ 2
                              lblFolder.Location = New Point(x0, lblDetails.Bottom + 2)

@@ -18,6 +18,8 @@ Public Class frmExportProgress
         .Minimum = 0, .Maximum = 1000, .Location = New Point(24, 64), .Size = New Size(412, 22)}
     Private ReadOnly lblStatus As New Label() With {
         .Location = New Point(24, 24), .Size = New Size(412, 30), .Font = New Font("Segoe UI", 10)}
+    Private ReadOnly lblResults As New Label() With {
+        .Location = New Point(24, 108), .Size = New Size(290, 24), .Font = New Font("Segoe UI", 9)}
     Private ReadOnly btnCancel As New Button() With {
         .Text = "Cancel", .Location = New Point(326, 104), .Size = New Size(110, 34)}
 
@@ -50,7 +52,7 @@ Public Class frmExportProgress
                                         lblStatus.Text = "Cancelling..."
                                         RaiseEvent CancelRequested()
                                     End Sub
-        Controls.AddRange({lblStatus, bar, btnCancel})
+        Controls.AddRange({lblStatus, bar, lblResults, btnCancel})
     End Sub
 
     ''' <summary>Updates the bar and the percentage text.</summary>
@@ -62,5 +64,11 @@ Public Class frmExportProgress
         ' text shows the unclamped fraction, so 0.4567 shows as about 46%.
         bar.Value = Math.Max(0, Math.Min(1000, CInt(fraction * 1000)))
         lblStatus.Text = $"Exporting... {fraction:P0}"
+    End Sub
+
+    ''' <summary>Shows a line of its own under the bar, such as the time reached.</summary>
+    Public Sub SetResultsLine(text As String)
+        If IsDisposed Then Return
+        lblResults.Text = text
     End Sub
 End Class

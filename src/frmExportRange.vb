@@ -206,7 +206,7 @@ Public Class frmExportRange
         lblSize.Location = New Point(24, 478) : cboSize.Location = New Point(146, 474)
         chkFastCopy.Location = New Point(24, 512) : lblFastCopyNote.Location = New Point(44, 538) : lblFastCopyNote.Size = New Size(402, 48)
         ' At higher scaling the trial note and the error can reach into the button row.
-        ' OnLoad and OnDpiChanged measure the wrap height at the real DPI and push the
+        ' OnLoad and WndProc (WM_DPICHANGED) measure the wrap height at the real DPI and push the
         ' buttons down.
         lblTrial.Location = New Point(24, 592) : lblTrial.Size = New Size(422, 44)
         lblError.Location = New Point(24, 638) : lblError.Size = New Size(422, 22)
@@ -291,7 +291,7 @@ Public Class frmExportRange
             Return
         End If
         ' 8 pixels at 96 DPI, scaled: 12 at 144 DPI.
-        Dim gap = CInt(8 * DeviceDpi / 96.0)
+        Dim gap = CInt(8 * DeviceDpiOf(Me) / 96.0)
 
         ' An empty label gets no height, so it takes no room.
         Dim fitLabel As Action(Of Label) =
@@ -325,10 +325,11 @@ Public Class frmExportRange
         FitBottomNotes()
     End Sub
 
-    Protected Overrides Sub OnDpiChanged(e As DpiChangedEventArgs)
-        MyBase.OnDpiChanged(e)
+    ' WM_DPICHANGED is watched here rather than in OnDpiChanged, which Mono's forms lack.
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        MyBase.WndProc(m)
         ' Measure again once the new DPI has been applied.
-        BeginInvoke(New Action(Sub() FitBottomNotes()))
+        If m.Msg = &H2E0 Then BeginInvoke(New Action(Sub() FitBottomNotes()))
     End Sub
 
     Private Sub UpdateFastCopy()

@@ -19,7 +19,7 @@ Public Class frmPickSession
                                            progress As Action(Of Integer, Integer, Integer),
                                            ct As CancellationToken) As List(Of SessionInfo)
 
-    Private Const FirstBatch As Integer = 30
+    Friend Const FirstBatch As Integer = 30
 
     ' The shape each control column takes, as shares of the usable width.
     Private Shared ReadOnly ColumnShares() As Double = {0.15, 0.27, 0.14, 0.1, 0.13, 0.07, 0.12}
@@ -81,7 +81,7 @@ Public Class frmPickSession
         AutoScaleMode = Windows.Forms.AutoScaleMode.None
         ' AutoScaleMode is None, so every size is scaled by hand. At 144 DPI the scale is 1.5
         ' and 820 by 560 becomes 1230 by 840.
-        Dim scale As Single = DeviceDpi / 96.0F
+        Dim scale As Single = DeviceDpiOf(Me) / 96.0F
         ClientSize = New System.Drawing.Size(CInt(820.0F * scale), CInt(560.0F * scale))
         MinimumSize = New System.Drawing.Size(CInt(680.0F * scale), CInt(420.0F * scale))
 
@@ -99,7 +99,8 @@ Public Class frmPickSession
         txtSearch.BackColor = field
         txtSearch.ForeColor = Color.White
         txtSearch.BorderStyle = BorderStyle.FixedSingle
-        txtSearch.PlaceholderText = "Search all sessions: driver, track or date"
+        Dim searchHint As New ToolTip()
+        searchHint.SetToolTip(txtSearch, "Search all sessions: driver, track or date")
         AddHandler txtSearch.KeyDown, Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True
@@ -173,7 +174,7 @@ Public Class frmPickSession
         ' With no client area there is nothing to lay out, and the arithmetic below would give
         ' negative widths.
         If ClientSize.Width <= 0 OrElse ClientSize.Height <= 0 Then Return
-        Dim f As Single = DeviceDpi / 96.0F
+        Dim f As Single = DeviceDpiOf(Me) / 96.0F
         Dim margin As Integer = CInt(24 * f)
         Dim gap As Integer = CInt(8 * f)
         Dim w As Integer = ClientSize.Width
@@ -374,7 +375,7 @@ Public Class frmPickSession
         Dim lastUpdate As Long = 0
         Dim report = CType(
             Sub(filesDone As Integer, filesTotal As Integer, sessionsFound As Integer)
-                Dim now As Long = Environment.TickCount64
+                Dim now As Long = Environment.TickCount
                 ' Progress updates are throttled to one per 200 ms. The final report, where
                 ' filesDone reaches filesTotal, always gets through so the last count is
                 ' shown.

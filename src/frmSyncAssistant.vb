@@ -91,7 +91,7 @@ Public Class frmSyncAssistant
     Private Function S(px As Integer) As Integer
         ' Example: at 144 DPI, S(24) = 24 * 144 / 96 = 36 pixels. The sizes set in the constructor
         ' use the DPI the form has at that moment.
-        Return CInt(px * DeviceDpi / 96)
+        Return CInt(px * DeviceDpiOf(Me) / 96)
     End Function
 
     ''' <summary>Switch steps: a clean slate with the new title, the Cancel button only.</summary>

@@ -109,6 +109,9 @@ Partial Public Class frmTelemetryOverlay
     Private trialLimitReached As Boolean
     ' Level of detail chosen from the right-click menu.
     Private styleValue As New OverlaySettings()
+    ' Set once UpdateLayeredWindow proves missing; the last frame is then painted in OnPaint.
+    Private layeredMissing As Boolean
+    Private painted As Bitmap
 
     ' Edge-drag state: which grip is being dragged, the form rectangle when the
     ' drag began, and that rectangle's aspect so a resize never distorts the HUD.
@@ -343,11 +346,60 @@ Partial Public Class frmTelemetryOverlay
     ''' <summary>Hold the size steady: this windowless layered form renders at
     ''' device pixels, so letting WinForms rescale it with a DPI change only
     ''' makes the size drift.</summary>
-    Protected Overrides Sub OnDpiChanged(ByVal e As DpiChangedEventArgs)
-        ' Set before the base call, which reads it to decide whether to apply the suggested
-        ' new bounds.
-        e.Cancel = True
-        MyBase.OnDpiChanged(e)
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        ' WM_DPICHANGED goes to Windows alone, so WinForms neither rescales nor moves the form.
+        ' (Mono's forms lack OnDpiChanged, so it can't be cancelled there.)
+        If m.Msg = &H2E0 Then
+            DefWndProc(m)
+            Return
+        End If
+        MyBase.WndProc(m)
+    End Sub
+
+    ''' <summary>
+    ''' Renders the overlay at the window's size and puts it on screen with UpdateLayeredWindow.
+    ''' Where those Windows calls are missing (Mono), the bitmap is painted in OnPaint instead.
+    ''' </summary>
+    Private Sub Redraw()
+        If IsDisposed OrElse Not IsHandleCreated OrElse Width <= 0 OrElse Height <= 0 Then Return
+        Dim bmp As Bitmap = OverlayRenderer.RenderToBitmap(Width, Height, data, sessionTime, styleValue, Nothing, trialLimitReached)
+        If Not layeredMissing Then
+            Try
+                PutLayered(bmp)
+                bmp.Dispose()
+                Return
+            Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+                layeredMissing = True
+            End Try
+        End If
+        If painted IsNot Nothing Then painted.Dispose()
+        painted = bmp
+        Invalidate()
+    End Sub
+
+    Private Sub PutLayered(ByVal bmp As Bitmap)
+        ' GetDC comes first, so where user32 is missing nothing has been allocated yet.
+        Dim screenDc As IntPtr = GetDC(IntPtr.Zero)
+        Dim memDc As IntPtr = CreateCompatibleDC(screenDc)
+        Dim hBmp As IntPtr = bmp.GetHbitmap(Color.FromArgb(0))
+        Dim old As IntPtr = SelectObject(memDc, hBmp)
+        Try
+            Dim size As New NativeSize With {.Width = bmp.Width, .Height = bmp.Height}
+            Dim src As New NativePoint()
+            Dim dst As New NativePoint With {.X = Left, .Y = Top}
+            Dim blend As New BlendFunction With {.BlendOp = AC_SRC_OVER, .SourceConstantAlpha = 255, .AlphaFormat = AC_SRC_ALPHA}
+            UpdateLayeredWindow(Handle, screenDc, dst, size, memDc, src, 0, blend, ULW_ALPHA)
+        Finally
+            SelectObject(memDc, old)
+            DeleteObject(hBmp)
+            DeleteDC(memDc)
+            ReleaseDC(IntPtr.Zero, screenDc)
+        End Try
+    End Sub
+
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        MyBase.OnPaint(e)
+        If painted IsNot Nothing Then e.Graphics.DrawImage(painted, 0, 0)
     End Sub
 
     Protected Overrides Sub OnHandleCreated(ByVal e As EventArgs)

@@ -81,7 +81,7 @@ Public Class frmTrimConfirm
         ' measured height and the margins reflect this monitor's DPI.
         AddHandler Load, Sub()
                              ' E.g. 14 px at 96 DPI and 21 px at 144 DPI.
-                             Dim pad As Integer = CInt(14 * DeviceDpi / 96)
+                             Dim pad As Integer = CInt(14 * DeviceDpiOf(Me) / 96)
                              detailLabel.Top = heading.Bottom + pad
                              note.Location = New Point(detailLabel.Left, detailLabel.Bottom + pad)
                              Dim buttonRow As Integer = note.Bottom + pad + pad \ 2

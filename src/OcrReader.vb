@@ -1,0 +1,162 @@
+Imports System.Drawing.Drawing2D
+Imports System.Text.RegularExpressions
+Imports Tesseract
+
+''' <summary>One line of text read from an image, with its bounds in the image's pixels.</summary>
+Public Class OcrLine
+    Public Property Text As String
+    Public Property Bounds As Rectangle
+End Class
+
+''' <summary>What one OCR read of Race Studio's screen found.</summary>
+Public Class OcrReading
+    Implements IDisposable
+
+    Public Property Found As Boolean
+    Public Property TimeMs As Long?
+    Public Property Confidence As Double
+    Public Property AnchorRegion As Rectangle?
+    Public Property ProcessedImage As Bitmap
+    Public Property RawText As String = ""
+    Public Property MatchedLine As String = ""
+    Public Property ElapsedMs As Long?
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ProcessedImage?.Dispose()
+        ProcessedImage = Nothing
+    End Sub
+End Class
+
+''' <summary>Reads Race Studio's session time and rows from screen captures with Tesseract.</summary>
+Public Class OcrReader
+    Implements IDisposable
+
+    Private ReadOnly engine As TesseractEngine
+    ' One engine serves the UI thread and the capture timer's pool thread, one image at a time.
+    Private ReadOnly engineLock As New Object()
+
+    Shared Sub New()
+        ' Debian's Tesseract spreads each small read over OpenMP threads that spin, several times
+        ' slower than one thread; the limit must be set before the library loads.
+        If Environment.GetEnvironmentVariable("OMP_THREAD_LIMIT") Is Nothing Then Environment.SetEnvironmentVariable("OMP_THREAD_LIMIT", "1")
+    End Sub
+
+    Public Sub New(tessdataPath As String)
+        engine = New TesseractEngine(tessdataPath, "eng", EngineMode.Default)
+    End Sub
+
+    ' Race Studio's session time row, matched with spaces taken out: "Sess T [s]  83.450".
+    Private Const SessTLabel As String = "SessT"
+    ' The time as Race Studio shows it, seconds with three decimals; the point may read as a comma.
+    Private Shared ReadOnly TimePattern As New Regex("(\d+) ?[.,] ?(\d{3})(?!\d)")
+
+    ''' <summary>
+    ''' Reads the session time from a capture of the screen region. Plain: the region shows only
+    ''' the time. Locate: finds the "Sess T" row in a panel and gives its AnchorRegion on the
+    ''' screen. Tracked: re-reads that row, which must still carry its label.
+    ''' </summary>
+    Public Function Read(bmp As Bitmap, region As Rectangle, mode As OcrMode) As OcrReading
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        Dim result As New OcrReading()
+        Dim rawText As String = Nothing, confidence As Single
+        Dim lines = Recognise(bmp, mode, result.ProcessedImage, rawText, confidence)
+        result.RawText = rawText
+        result.Confidence = confidence
+
+        Dim row = lines.FirstOrDefault(Function(l) l.Text.Replace(" ", "").IndexOf(SessTLabel, StringComparison.OrdinalIgnoreCase) >= 0)
+        Dim valueLine As OcrLine = Nothing
+        Dim m As Match = Nothing
+        If row IsNot Nothing Then
+            ' The value is read after the unit's "]" on the row itself, or else from the line at
+            ' the same height that starts nearest the label, as the OCR may split the columns.
+            m = TimePattern.Match(row.Text.Substring(row.Text.IndexOf("]"c) + 1))
+            valueLine = If(m.Success, row, lines.Where(Function(l) l IsNot row AndAlso TimePattern.IsMatch(l.Text) AndAlso
+                                                          Math.Abs(l.Bounds.Top + l.Bounds.Height / 2 - (row.Bounds.Top + row.Bounds.Height / 2)) < row.Bounds.Height * 0.6) _
+                                                   .OrderBy(Function(l) Math.Abs(l.Bounds.Left - row.Bounds.Right)).FirstOrDefault())
+            If valueLine IsNot Nothing AndAlso valueLine IsNot row Then m = TimePattern.Match(valueLine.Text)
+        ElseIf mode = OcrMode.Plain Then
+            valueLine = lines.FirstOrDefault(Function(l) TimePattern.IsMatch(l.Text))
+            If valueLine IsNot Nothing Then m = TimePattern.Match(valueLine.Text)
+        End If
+
+        If valueLine IsNot Nothing Then
+            Dim seconds As Long
+            If Long.TryParse(m.Groups(1).Value, seconds) Then
+                ' "83.450" is 83450 ms.
+                result.TimeMs = seconds * 1000 + Integer.Parse(m.Groups(2).Value)
+                result.Found = True
+                result.MatchedLine = If(row Is Nothing OrElse row Is valueLine, valueLine.Text, row.Text & "  " & valueLine.Text)
+                If mode = OcrMode.Locate Then
+                    ' The row across the whole region, with a third of its height above and below,
+                    ' so a longer value or a small scroll stays inside it.
+                    Dim rowBounds = Rectangle.Union(row.Bounds, valueLine.Bounds)
+                    Dim pad = rowBounds.Height \ 3 + 2
+                    Dim top = Math.Max(0, rowBounds.Top - pad)
+                    result.AnchorRegion = New Rectangle(region.X, region.Y + top, region.Width,
+                                                        Math.Min(bmp.Height, rowBounds.Bottom + pad) - top)
+                End If
+            End If
+        End If
+        result.ElapsedMs = watch.ElapsedMilliseconds
+        Return result
+    End Function
+
+    ''' <summary>The lines of text in the image, in the order Tesseract reads them, with bounds in its pixels.</summary>
+    Public Function ReadLines(bmp As Bitmap, Optional mode As OcrMode = OcrMode.Plain) As List(Of OcrLine)
+        Dim processed As Bitmap = Nothing
+        Try
+            Return Recognise(bmp, mode, processed, Nothing, Nothing)
+        Finally
+            processed?.Dispose()
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' True for a region tall enough to hold several rows of the channel list, which is searched
+    ''' for the "Sess T" row, rather than a region drawn round the time alone.
+    ''' </summary>
+    Public Shared Function IsSearchRegion(r As Rectangle) As Boolean
+        Return r.Height > 80
+    End Function
+
+    ' Enlarges the image for Tesseract, which reads screen-sized text poorly, and reads its lines.
+    ' Speed enlarges least; a single row (Tracked) or a lone time (Plain) is read as one line or
+    ' block, a panel by Tesseract's own layout analysis.
+    Private Function Recognise(bmp As Bitmap, mode As OcrMode, ByRef processed As Bitmap,
+                               ByRef rawText As String, ByRef confidence As Single) As List(Of OcrLine)
+        Dim scale = If(mode = OcrMode.Speed, 2, 3)
+        processed = New Bitmap(bmp.Width * scale, bmp.Height * scale)
+        processed.SetResolution(96 * scale, 96 * scale)
+        Using g = Graphics.FromImage(processed)
+            g.InterpolationMode = InterpolationMode.HighQualityBicubic
+            g.DrawImage(bmp, 0, 0, processed.Width, processed.Height)
+        End Using
+        Dim segMode = If(mode = OcrMode.Tracked, PageSegMode.SingleLine, If(mode = OcrMode.Plain, PageSegMode.SingleBlock, PageSegMode.Auto))
+        Dim lines As New List(Of OcrLine)
+        SyncLock engineLock
+            Using pix = PixConverter.ToPix(processed), page = engine.Process(pix, segMode)
+                rawText = page.GetText()
+                confidence = page.GetMeanConfidence()
+                Using iter = page.GetIterator()
+                    iter.Begin()
+                    Do
+                        Dim text = iter.GetText(PageIteratorLevel.TextLine)
+                        Dim box As Rect
+                        If Not String.IsNullOrWhiteSpace(text) AndAlso iter.TryGetBoundingBox(PageIteratorLevel.TextLine, box) Then
+                            lines.Add(New OcrLine With {.Text = text.Trim(),
+                                .Bounds = New Rectangle(box.X1 \ scale, box.Y1 \ scale, (box.Width + scale - 1) \ scale, (box.Height + scale - 1) \ scale)})
+                        End If
+                    Loop While iter.Next(PageIteratorLevel.TextLine)
+                End Using
+            End Using
+        End SyncLock
+        Return lines
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SyncLock engineLock
+            engine.Dispose()
+        End SyncLock
+    End Sub
+
+End Class
