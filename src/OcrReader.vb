@@ -119,9 +119,8 @@ Public Class OcrReader
         Return r.Height > 80
     End Function
 
-    ' Enlarges the image for Tesseract, which reads screen-sized text poorly, and reads its lines.
-    ' Speed enlarges least; a single row (Tracked) or a lone time (Plain) is read as one line or
-    ' block, a panel by Tesseract's own layout analysis.
+    ' Enlarges the image for Tesseract, which reads screen-sized text poorly (Speed less, for
+    ' time), and reads its lines.
     Private Function Recognise(bmp As Bitmap, mode As OcrMode, ByRef processed As Bitmap,
                                ByRef rawText As String, ByRef confidence As Single) As List(Of OcrLine)
         Dim scale = If(mode = OcrMode.Speed, 2, 3)
@@ -131,7 +130,9 @@ Public Class OcrReader
             g.InterpolationMode = InterpolationMode.HighQualityBicubic
             g.DrawImage(bmp, 0, 0, processed.Width, processed.Height)
         End Using
-        Dim segMode = If(mode = OcrMode.Tracked, PageSegMode.SingleLine, If(mode = OcrMode.Plain, PageSegMode.SingleBlock, PageSegMode.Auto))
+        ' Tesseract's own layout analysis drops the channel list's right-aligned value column, so
+        ' the list is read as one block of rows.
+        Dim segMode = If(mode = OcrMode.Tracked, PageSegMode.SingleLine, PageSegMode.SingleBlock)
         Dim lines As New List(Of OcrLine)
         SyncLock engineLock
             Using pix = PixConverter.ToPix(processed), page = engine.Process(pix, segMode)

@@ -31,7 +31,7 @@ Public Class UpdateResult
 
     Public Property Status As UpdateStatus
 
-    ' Present for UpAvailable and UpToDate; Nothing on Failed.
+    ' Present for Newer and UpToDate; Nothing on Failed.
     Public Property Info As UpdateInfo
 
 End Class
@@ -68,7 +68,7 @@ Public Module UpdateChecker
 
     ''' <summary>Fetch and parse the version file, then compare against the running version.
     ''' 8-second timeout; a failed fetch, bad JSON, or unparseable version number is Failed,
-    ''' never UpToDate or UpAvailable.</summary>
+    ''' never UpToDate or Newer.</summary>
     Public Async Function CheckAsync() As Task(Of UpdateResult)
         Dim url As String = Environment.GetEnvironmentVariable(OverrideVariable)
         ' A whitespace-only override counts as unset.
@@ -95,7 +95,7 @@ Public Module UpdateChecker
                 If info IsNot Nothing AndAlso Version.TryParse(info.Version, latest) Then
                     ' Build is -1 when only major.minor is given; clamp it to 0 for the compare.
                     latest = New Version(latest.Major, latest.Minor, Math.Max(0, latest.Build))
-                    ' Only a strictly newer version is UpAvailable. An equal or older remote
+                    ' Only a strictly newer version is Newer. An equal or older remote
                     ' version counts as UpToDate.
                     Dim available As Boolean = latest > CurrentVersion()
                     Return New UpdateResult() With {.Status = If(available, UpdateStatus.Newer, UpdateStatus.UpToDate), .Info = info}

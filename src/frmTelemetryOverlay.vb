@@ -370,6 +370,9 @@ Partial Public Class frmTelemetryOverlay
                 Return
             Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
                 layeredMissing = True
+                ' Without per-pixel alpha the clear parts show the back colour; dark reads like video.
+                BackColor = Color.Black
+                DoubleBuffered = True
             End Try
         End If
         If painted IsNot Nothing Then painted.Dispose()
