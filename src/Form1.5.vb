@@ -361,7 +361,9 @@ Partial Public Class Form1
         moreMenu.Items.Add(mnuHideControls)
         moreMenu.Items.Add(New ToolStripSeparator())
         moreMenu.Items.Add(mnuToggleTelemetry)
+        moreMenu.Items.Add(mnuLoadTelemetry)
         moreMenu.Items.Add(mnuSyncAtLine)
+        moreMenu.Items.Add(mnuLinkSession)
         moreMenu.Items.Add(mnuOverlaySettings)
         moreMenu.Items.Add(mnuExportOverlay)
         ' The trim submenu has to be filled before mnuTrim is placed in the More menu.

@@ -176,7 +176,7 @@ Friend Module OverlayRenderer
     ''' <summary>A lap time as m:ss.ff, e.g. 65.432 s gives "1:05.43".</summary>
     Friend Function FormatLapTime(seconds As Double) As String
         Dim cs = CLng(Math.Round(seconds * 100))
-        Return $"{cs \ 6000}:{cs Mod 6000 \ 100:00}.{cs Mod 100:00}"
+        Return $"{cs \ 6000}:{(cs Mod 6000) \ 100:00}.{cs Mod 100:00}"
     End Function
 
     ''' <summary>An extra channel's value: fewer decimals as the magnitude grows.</summary>

@@ -73,8 +73,12 @@ Public Class frmOverlaySettings
         Dim ok As Button = MakeButton("OK", New Point(24, 722), 110, True)
         Dim cancel As Button = MakeButton("Cancel", New Point(146, 722), 110, False)
         ok.DialogResult = DialogResult.OK
-        cancel.DialogResult = DialogResult.Cancel
-        AddHandler cancel.Click, Sub() cancelClicked = True
+        ' Cancel's result is set in its Click, after cancelClicked: Mono closes the form for a
+        ' button's DialogResult before the Click handlers run.
+        AddHandler cancel.Click, Sub()
+                                     cancelClicked = True
+                                     DialogResult = DialogResult.Cancel
+                                 End Sub
         AcceptButton = ok : CancelButton = cancel
         Controls.AddRange(New Control() {title, lblLayout, cmbLayout, chkDelta, btnReference, lblOpacity, trkOpacity, lblSize, trkSize,
                                          lblIndent, rbKmh, rbMph, lblShow, chkG, chkMap, chkLaps, chkPedals, chkSteer, chkExtras, chkFelt,

@@ -25,6 +25,7 @@ Partial Class frmShortcuts
         components = New System.ComponentModel.Container()
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(800, 450)
+        Me.ShowInTaskbar = False
         Me.Text = "frmShortcuts"
     End Sub
 
