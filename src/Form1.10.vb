@@ -78,7 +78,7 @@ Partial Public Class Form1
             If referenceSessionData IsNot Nothing AndAlso String.Equals(referenceSessionData.SourcePath, refSessionPath, StringComparison.OrdinalIgnoreCase) Then
                 refSessionData = referenceSessionData
             Else
-                refSessionData = Await Task.Run(Function() XrkReader.ReadTelemetry(refSessionPath))
+                refSessionData = Await Task.Run(Function() ReadSessionTelemetry(refSessionPath, Nothing))
                 referenceSessionData = refSessionData
             End If
         End If
@@ -128,6 +128,19 @@ Partial Public Class Form1
         Await EnsureTelemetryAsync(False)
     End Function
 
+    ' A session's telemetry: a Race Studio CSV export, as the session finders list them too, or an
+    ' AiM log through the AiM reader. A CSV that can't be read gives Nothing, as the reader does.
+    Private Shared Function ReadSessionTelemetry(path As String, channels As ChannelMapping) As TelemetryData
+        If Not IO.Path.GetExtension(path).Equals(".csv", StringComparison.OrdinalIgnoreCase) Then
+            Return XrkReader.ReadTelemetry(path, channels)
+        End If
+        Try
+            Return TelemetryData.LoadFromCsv(path)
+        Catch
+            Return Nothing
+        End Try
+    End Function
+
     Private Async Function EnsureTelemetryAsync(allowPrompt As Boolean) As Task(Of Boolean)
         If telemetryData IsNot Nothing AndAlso telemetryData.IsLoaded Then Return True
         If String.IsNullOrEmpty(currentVideoPath) OrElse Not XrkReader.IsAvailable Then Return False
@@ -156,7 +169,7 @@ Partial Public Class Form1
         SafeUpdateStatusLabel(lblStatus, "Loading telemetry...", Color.FromArgb(33, 150, 243), Color.White)
 
         Dim sourceChans As ChannelMapping = CurrentOverlayStyle().Channels.Clone()
-        Dim parsed As TelemetryData = Await Task.Run(Function() XrkReader.ReadTelemetry(strFile, sourceChans))
+        Dim parsed As TelemetryData = Await Task.Run(Function() ReadSessionTelemetry(strFile, sourceChans))
 
         ' The previous status is restored only if nothing else changed the label during the parse,
         ' so a newer message is not overwritten.

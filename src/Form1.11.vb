@@ -163,7 +163,7 @@ Partial Public Class Form1
             ' The channels and path are taken on the UI thread before the background read starts.
             Dim channels = CurrentOverlayStyle().Channels.Clone()
             Dim sourcePath = session.SourcePath
-            loaded = Await Task.Run(Function() XrkReader.ReadTelemetry(sourcePath, channels))
+            loaded = Await Task.Run(Function() ReadSessionTelemetry(sourcePath, channels))
         End If
 
         ' Same guard as in AssistShowSession: a load that finishes after the step changed is

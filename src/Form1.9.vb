@@ -43,6 +43,8 @@ Partial Public Class Form1
                     detectedSession = Await FindActiveSessionAsync(detectedTitle)
                 End If
             End If
+            ' Without Race Studio's session, the one that ran while the video was recorded is offered.
+            If interactive AndAlso detectedSession Is Nothing Then detectedSession = Await SessionRecordedDuringVideoAsync()
             ' Without interaction the detected session is used as found.
             If interactive Then
                 detectedSession = Await ConfirmOrPickSessionAsync(detectedTitle, detectedSession)
@@ -100,6 +102,16 @@ Partial Public Class Form1
         Return matches(0).Info
     End Function
 
+    ' The session that was running while the current video was recorded, if any.
+    Private Async Function SessionRecordedDuringVideoAsync() As Task(Of SessionInfo)
+        Await EmbeddedTimeAsync()
+        Dim starts = VideoRecordedStarts()
+        If starts.Count = 0 Then Return Nothing
+        Dim length = TimeSpan.FromMilliseconds(Math.Max(0, mediaPlayer.Length))
+        Dim found = Await Task.Run(Function() sessionFinder.FindByTime(starts, length, RecordingSlack, TimeZoneShifts))
+        Return found.FirstOrDefault()
+    End Function
+
     ' Show a confirmation dialog for the auto-detected session. If the user rejects,
     ' surface the Pick Session dialog. Returns Nothing to signal "abort linking".
     Private Async Function ConfirmOrPickSessionAsync(title As Rs3SessionTitle, detected As SessionInfo) As Task(Of SessionInfo)
@@ -118,9 +130,9 @@ Partial Public Class Form1
         Select Case result
             Case DialogResult.Yes
                 Return detected
-            Case DialogResult.No
+            Case DialogResult.OK
                 Return Await PickSessionAsync(title)
-            ' Any result other than Yes or No aborts linking.
+            ' Any result other than Yes or OK aborts linking.
             Case Else
                 Return Nothing
         End Select

@@ -47,8 +47,9 @@ Public Class OcrReader
 
     ' Race Studio's session time row, matched with spaces taken out: "Sess T [s]  83.450".
     Private Const SessTLabel As String = "SessT"
-    ' The time as Race Studio shows it, seconds with three decimals; the point may read as a comma.
-    Private Shared ReadOnly TimePattern As New Regex("(\d+) ?[.,] ?(\d{3})(?!\d)")
+    ' The time as Race Studio shows it, seconds with three decimals. The point may read as a comma
+    ' or be read twice ("2.469.085"), so every digit is kept: the digits are the milliseconds.
+    Private Shared ReadOnly TimePattern As New Regex("\d[\d.,]*[.,]\d{3}(?!\d)")
 
     ''' <summary>
     ''' Reads the session time from a capture of the screen region. Plain: the region shows only
@@ -64,37 +65,22 @@ Public Class OcrReader
         result.Confidence = confidence
 
         Dim row = lines.FirstOrDefault(Function(l) l.Text.Replace(" ", "").IndexOf(SessTLabel, StringComparison.OrdinalIgnoreCase) >= 0)
-        Dim valueLine As OcrLine = Nothing
-        Dim m As Match = Nothing
-        If row IsNot Nothing Then
-            ' The value is read after the unit's "]" on the row itself, or else from the line at
-            ' the same height that starts nearest the label, as the OCR may split the columns.
-            m = TimePattern.Match(row.Text.Substring(row.Text.IndexOf("]"c) + 1))
-            valueLine = If(m.Success, row, lines.Where(Function(l) l IsNot row AndAlso TimePattern.IsMatch(l.Text) AndAlso
-                                                          Math.Abs(l.Bounds.Top + l.Bounds.Height / 2 - (row.Bounds.Top + row.Bounds.Height / 2)) < row.Bounds.Height * 0.6) _
-                                                   .OrderBy(Function(l) Math.Abs(l.Bounds.Left - row.Bounds.Right)).FirstOrDefault())
-            If valueLine IsNot Nothing AndAlso valueLine IsNot row Then m = TimePattern.Match(valueLine.Text)
-        ElseIf mode = OcrMode.Plain Then
-            valueLine = lines.FirstOrDefault(Function(l) TimePattern.IsMatch(l.Text))
-            If valueLine IsNot Nothing Then m = TimePattern.Match(valueLine.Text)
-        End If
-
-        If valueLine IsNot Nothing Then
-            Dim seconds As Long
-            If Long.TryParse(m.Groups(1).Value, seconds) Then
-                ' "83.450" is 83450 ms.
-                result.TimeMs = seconds * 1000 + Integer.Parse(m.Groups(2).Value)
-                result.Found = True
-                result.MatchedLine = If(row Is Nothing OrElse row Is valueLine, valueLine.Text, row.Text & "  " & valueLine.Text)
-                If mode = OcrMode.Locate Then
-                    ' The row across the whole region, with a third of its height above and below,
-                    ' so a longer value or a small scroll stays inside it.
-                    Dim rowBounds = Rectangle.Union(row.Bounds, valueLine.Bounds)
-                    Dim pad = rowBounds.Height \ 3 + 2
-                    Dim top = Math.Max(0, rowBounds.Top - pad)
-                    result.AnchorRegion = New Rectangle(region.X, region.Y + top, region.Width,
-                                                        Math.Min(bmp.Height, rowBounds.Bottom + pad) - top)
-                End If
+        ' Only a region drawn round the time alone (Plain) is read without the label.
+        If row Is Nothing AndAlso mode = OcrMode.Plain Then row = lines.FirstOrDefault(Function(l) TimePattern.IsMatch(l.Text))
+        ' The value follows the unit's "]"; with no "]" read, IndexOf gives -1 and the whole line is used.
+        Dim m = If(row Is Nothing, Match.Empty, TimePattern.Match(row.Text.Substring(row.Text.IndexOf("]"c) + 1)))
+        Dim ms As Long
+        If m.Success AndAlso Long.TryParse(Regex.Replace(m.Value, "\D", ""), ms) Then
+            result.TimeMs = ms
+            result.Found = True
+            result.MatchedLine = row.Text
+            If mode = OcrMode.Locate Then
+                ' The row across the whole region, so a longer value still fits, with a third of
+                ' its height above and below.
+                Dim pad = row.Bounds.Height \ 3 + 2
+                Dim top = Math.Max(0, row.Bounds.Top - pad)
+                result.AnchorRegion = New Rectangle(region.X, region.Y + top, region.Width,
+                                                    Math.Min(bmp.Height, row.Bounds.Bottom + pad) - top)
             End If
         End If
         result.ElapsedMs = watch.ElapsedMilliseconds

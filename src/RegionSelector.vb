@@ -55,8 +55,11 @@ Public Class RegionSelector
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         MyBase.OnPaint(e)
-        TextRenderer.DrawText(e.Graphics, "Drag a rectangle round Race Studio's Sess T row, then OK (Esc cancels)",
-                              Font, New Point(8, 8), Color.White, Color.FromArgb(33, 150, 243))
+        ' The hint sits by the buttons at the bottom, away from the channel list at the top left.
+        Dim hint = "Drag a rectangle round Race Studio's Sess T row, then OK (Esc cancels)"
+        Dim size = TextRenderer.MeasureText(hint, Font)
+        e.Graphics.FillRectangle(Brushes.SteelBlue, 10, ClientSize.Height - 36, size.Width + 12, 26)
+        TextRenderer.DrawText(e.Graphics, hint, Font, New Point(16, ClientSize.Height - 23 - size.Height \ 2), Color.White)
         If SelectedRegion.Width > 0 AndAlso SelectedRegion.Height > 0 Then
             Using pen As New Pen(Color.Red, 2)
                 e.Graphics.DrawRectangle(pen, SelectedRegion)
