@@ -85,6 +85,7 @@ Partial Public Class Form1
         assistOldOffset = videoOffsetSeconds
         assistOldSession = SettingsStore.LoadVideoSettings(currentVideoPath).SessionFilePath
         assistJumpDone = False
+        assistRemarkLine = False
         assistCrossingIndex = 0
         assistData = Nothing
         assistCrossings = Nothing
@@ -283,23 +284,104 @@ Partial Public Class Form1
     End Sub
 
     Private Sub AssistConfirmSession(session As SessionInfo)
-        Throw New NotImplementedException("AssistConfirmSession: issue 7")
+        BeginStep(AssistStep.Session, "Is this the session the video is from?")
+        assistWindow.SetBody(DescribeSession(session))
+        assistWindow.SetChecks(RecordingTimeCheck(session))
+        assistWindow.AddOption("Choose another session...", AddressOf AssistPickSession)
+        assistWindow.SetNext("Yes, use it", Sub() AssistUseSession(session))
     End Sub
 
     Private Sub AssistShowFindLine()
-        Throw New NotImplementedException("AssistShowFindLine: issue 7")
+        BeginStep(AssistStep.FindLine, "Find the start/finish line in the video")
+        assistWindow.SetBody("Play the video (space) to a moment the vehicle crosses the start/finish line, then step to the " &
+            "exact frame: Left and Right step a frame, Up and Down a second, Page Up and Page Down ten seconds." &
+            vbCrLf & vbCrLf & "Any lap will do. With that frame showing, click Next.")
+        assistWindow.SetChecks(assistEngineNote)
+        ' A suggested offset moves the video once, to the first of AiM's lap starts that falls
+        ' inside it, and that crossing becomes the one the sync uses.
+        If assistSuggestedOffset.HasValue AndAlso Not assistJumpDone Then
+            assistJumpDone = True
+            For k = 1 To assistData.LapStarts.Count - 1
+                Dim at As Double = assistData.LapStarts(k) + assistSuggestedOffset.Value
+                If at >= 0 AndAlso at * 1000 <= mediaPlayer.Length Then
+                    assistCrossingIndex = k - 1
+                    SeekVideoToSeconds(at)
+                    assistWindow.SetChecks(assistEngineNote & vbCrLf & "The video is now at the suggested crossing. Check the frame and step to the line if need be.")
+                    Exit For
+                End If
+            Next
+        End If
+        ' Offered once: after a search its note stands in its place.
+        If assistEngineNote = "" AndAlso OverlayExporter.FindFfmpeg() IsNot Nothing Then
+            assistWindow.AddOption("Suggest it from when the engine stopped", AddressOf AssistSuggestFromEngine)
+        End If
+        assistWindow.SetBack(AddressOf AssistShowSession)
+        assistWindow.SetNext("Next", AddressOf AssistAtLine)
     End Sub
 
     Private Sub AssistShowLinePosition()
-        Throw New NotImplementedException("AssistShowLinePosition: issue 7")
+        If Not SatelliteTiles.AnyAvailable Then
+            AssistShowRaceStudioMethod()
+            Return
+        End If
+        BeginStep(AssistStep.LinePosition, "Mark the start/finish line on the map", True)
+        assistWindow.SetBody(String.Format("Click on the painted start/finish line where the vehicle crosses it. You only need to do this once for {0}.", TrackName()))
+        Dim page As New StartFinishMapPage(assistData, StartFinishStore.FindFor(assistData))
+        Dim nextButton As Button = assistWindow.SetNext("Use this line", Sub() AssistSaveAndSync(page.SelectedLat, page.SelectedLon), False)
+        ' Hooked before the page is laid out, since a saved line is checked when the map first
+        ' gets its size.
+        AddHandler page.SelectionChanged, Sub() nextButton.Enabled = page.IsValid
+        assistWindow.SetContent(page, True)
+        assistWindow.AddOption("Use Race Studio's cursor instead", AddressOf AssistShowRaceStudioMethod)
+        assistWindow.AddOption("Type the position in instead", AddressOf AssistShowTypeIn)
+        assistWindow.SetBack(AddressOf AssistShowFindLine)
     End Sub
 
     Private Sub AssistShowTypeIn()
-        Throw New NotImplementedException("AssistShowTypeIn: issue 7")
+        BeginStep(AssistStep.LinePosition, "Type in the start/finish line's position")
+        assistWindow.SetBody(String.Format("Type or paste the latitude and longitude of the start/finish line at {0}, ", TrackName()) &
+            "for example 51.5072861, -0.1275861 or 51.5072861° N 0.1275861° W.")
+        Dim field As New TextBox()
+        frmSyncAssistant.StyleField(field)
+        assistWindow.SetContent(field)
+        assistWindow.SetBack(AddressOf AssistShowLinePosition)
+        assistWindow.SetNext("Use this position",
+            Sub()
+                Dim lat, lon As Double
+                If Not LineCrossings.TryParseTyped(field.Text, lat, lon) Then
+                    assistWindow.SetChecks(Cross & "  TalvaLin can't read that as a position. Type the latitude, then the longitude, in degrees.")
+                Else
+                    AssistSaveAndSync(lat, lon)
+                End If
+            End Sub)
+        field.Select()
     End Sub
 
     Private Sub AssistShowDone(justSaved As Boolean)
-        Throw New NotImplementedException("AssistShowDone: issue 7")
+        ' Past the last step, so every badge shows done.
+        BeginStep(CType(3, AssistStep), "The video is in sync")
+        Dim used As Integer = Math.Min(assistCrossingIndex, assistCrossings.Count - 1)
+        assistWindow.SetBody(If(justSaved, String.Format("The start/finish line for {0} is saved, so other videos there sync at once.", TrackName()),
+                String.Format("TalvaLin used the start/finish line saved for {0}.", TrackName())) & vbCrLf & vbCrLf &
+            String.Format("The video's offset is now {0:F2} s: the frame at {1} is the vehicle's {2} of {3} crossings of the line, at {4} in the session.",
+                videoOffsetSeconds, FormatClock(assistVideoSeconds), Ordinal(used + 1), assistCrossings.Count, FormatClock(assistCrossings(used).Time)))
+        assistWindow.SetChecks(CompareWithAimLine(assistData, assistCrossings))
+        If assistCrossings.Count > 1 Then
+            Dim other As Integer = (used + 1) Mod assistCrossings.Count
+            assistWindow.AddOption(String.Format("It was the {0} crossing", Ordinal(other + 1)),
+                Sub()
+                    assistCrossingIndex = other
+                    ApplyAssistSync(other)
+                    AssistShowDone(False)
+                End Sub)
+        End If
+        assistWindow.AddOption("Mark the line again",
+            Sub()
+                assistRemarkLine = True
+                AssistShowLinePosition()
+            End Sub)
+        assistWindow.HideCancel()
+        assistWindow.SetNext("Done", AddressOf CloseSyncAssistant)
     End Sub
 
     Private Function TrackName() As String

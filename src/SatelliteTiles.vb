@@ -140,6 +140,9 @@ Public NotInheritable Class SatelliteTiles
     ' This hosted manifest is the place to publish replacement keys.
     Public Const KeyManifestUrl As String = "https://mapkeys.example/mapkeys.json"
     Private Const ManifestOverrideVariable As String = "TALVALIN_MAPKEYS_URL"
+    ' Esri's imagery service; this variable points its tiles at another server of the same layout.
+    Public Const EsriServiceUrl As String = "https://ibasemaps-api.arcgis.com/arcgis/rest/services/World_Imagery/MapServer"
+    Private Const EsriServiceOverrideVariable As String = "TALVALIN_ESRI_TILES_URL"
     Private Shared ReadOnly DailyCheck As TimeSpan = TimeSpan.FromHours(24)
     Private Shared ReadOnly RetryGap As TimeSpan = TimeSpan.FromMinutes(5)
 
@@ -511,7 +514,9 @@ Public NotInheritable Class SatelliteTiles
         Else
             ' Esri tiles are addressed {z}/{y}/{x}, row before column. The throw below ends in
             ' Download's catch and counts as a failure.
-            If Not String.IsNullOrWhiteSpace(key) AndAlso Not IsKeyRejected(MapProvider.Esri) Then Return $"https://ibasemaps-api.arcgis.com/arcgis/rest/services/World_Imagery/MapServer/tile/{z}/{y}/{x}?token={Uri.EscapeDataString(key)}"
+            Dim service = Environment.GetEnvironmentVariable(EsriServiceOverrideVariable)
+            If String.IsNullOrWhiteSpace(service) Then service = EsriServiceUrl
+            If Not String.IsNullOrWhiteSpace(key) AndAlso Not IsKeyRejected(MapProvider.Esri) Then Return $"{service.TrimEnd("/"c)}/tile/{z}/{y}/{x}?token={Uri.EscapeDataString(key)}"
             Throw New InvalidOperationException("No usable Esri key.")
         End If
     End Function
