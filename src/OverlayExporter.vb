@@ -157,7 +157,7 @@ Public NotInheritable Class OverlayExporter
         Return seconds.ToString("0.###", Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    Private Class VideoInfo
+    Friend Class VideoInfo
         Public Width As Integer
         Public Height As Integer
         Public DurationSeconds As Double
@@ -166,7 +166,7 @@ Public NotInheritable Class OverlayExporter
 
     ''' <summary>Size, length and codec, read from what ffmpeg reports
     ''' when it opens the recording.</summary>
-    Private Shared Function ProbeVideo(ffmpeg As String, videoPath As String) As VideoInfo
+    Friend Shared Function ProbeVideo(ffmpeg As String, videoPath As String) As VideoInfo
         Dim report As String = RunAndCapture(ffmpeg, $"-hide_banner -i {Quote(videoPath)}")
         Dim info As New VideoInfo
         ' A duration of "N/A" does not match and leaves 0.
@@ -380,10 +380,10 @@ Public NotInheritable Class OverlayExporter
         Dim scaling As Boolean = opts.OutputWidth > 0 AndAlso opts.OutputWidth < info.Width
         If scaling Then
             ' Even size, otherwise some players refuse the stream.
-            outW = opts.OutputWidth \ 2 * 2
+            outW = (opts.OutputWidth \ 2) * 2
             ' Height follows the source aspect ratio and is then rounded down to even. A
             ' 2560×1080 source asked for 1281 wide becomes 1280×540.
-            outH = CInt(info.Height * outW / info.Width) \ 2 * 2
+            outH = (CInt(info.Height * outW / info.Width) \ 2) * 2
         End If
 
         ' A plain stream copy gets no watermark, since that would need
@@ -404,8 +404,8 @@ Public NotInheritable Class OverlayExporter
                                                                opts.Data)
             ' The same even ovW and ovH set ffmpeg's -video_size and the size of each rendered
             ' frame. Both sides must agree.
-            Dim w As Integer = r.Width \ 2 * 2
-            Dim h As Integer = r.Height \ 2 * 2
+            Dim w As Integer = (r.Width \ 2) * 2
+            Dim h As Integer = (r.Height \ 2) * 2
             Dim x As Integer = r.X
             Dim y As Integer = r.Y
 

@@ -1,0 +1,94 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Threading
+
+''' <summary>The program's start, video playback, the update check and Race Studio's window.</summary>
+Public Class AppTests
+
+    Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
+    Private Shared Function Member(Of T)(f As Form1, name As String) As T
+        Return CType(GetType(Form1).GetField(name, Hidden).GetValue(f), T)
+    End Function
+
+    Private Shared Sub CallMember(f As Form1, name As String, ParamArray args As Object())
+        GetType(Form1).GetMethod(name, Hidden).Invoke(f, args)
+    End Sub
+
+    ' Pumps the window's messages until the condition holds or the time is up.
+    Private Shared Function WaitFor(condition As Func(Of Boolean), seconds As Double) As Boolean
+        Dim until = Date.UtcNow.AddSeconds(seconds)
+        Do Until condition() OrElse Date.UtcNow > until
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop
+        Return condition()
+    End Function
+
+    <Fact>
+    Public Sub PlaysPausesAndSeeksAVideo()
+        Dim clip = Path.Combine(Path.GetTempPath(), "talvalin_clip_" & Guid.NewGuid().ToString("N") & ".mp4")
+        Process.Start(New ProcessStartInfo("ffmpeg", "-loglevel error -f lavfi -i testsrc=duration=4:size=320x180:rate=25 -pix_fmt yuv420p " & clip) With {.UseShellExecute = False}).WaitForExit()
+        Try
+            ' The window's Load is left out: it looks for the trained data beside the test host.
+            Using f As New Form1()
+                Dim unused = f.Handle
+                CallMember(f, "OpenVideo", clip)
+                Dim player = Member(Of LibVLCSharp.Shared.MediaPlayer)(f, "mediaPlayer")
+                Assert.True(WaitFor(Function() player.Length > 0 AndAlso player.Time >= 1000, 20))
+                CallMember(f, "TogglePlayPause")
+                Assert.True(WaitFor(Function() Not player.IsPlaying, 5))
+                CallMember(f, "SeekVideoToSeconds", 3.0)
+                Assert.True(WaitFor(Function() Math.Abs(player.Time - 3000) < 300, 10))
+                player.Stop()
+            End Using
+        Finally
+            File.Delete(clip)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Async Function UpdateCheckComparesTheVersionFileWithTheRunningVersion() As Task
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim served As String = "9.9.9"
+        Using server As New HttpListener()
+            server.Prefixes.Add($"http://127.0.0.1:{port}/")
+            server.Start()
+            Dim answer = Sub()
+                             Dim context = server.GetContext()
+                             Dim body = System.Text.Encoding.UTF8.GetBytes($"{{""version"": ""{served}"", ""notes"": []}}")
+                             context.Response.OutputStream.Write(body, 0, body.Length)
+                             context.Response.Close()
+                         End Sub
+            Environment.SetEnvironmentVariable("TALVALIN_UPDATE_URL", $"http://127.0.0.1:{port}/version.json")
+            Try
+                Dim serving = Task.Run(answer)
+                Assert.Equal(UpdateStatus.Newer, (Await UpdateChecker.CheckAsync()).Status)
+                Await serving
+                served = UpdateChecker.CurrentVersion().ToString()
+                serving = Task.Run(answer)
+                Assert.Equal(UpdateStatus.UpToDate, (Await UpdateChecker.CheckAsync()).Status)
+                Await serving
+            Finally
+                Environment.SetEnvironmentVariable("TALVALIN_UPDATE_URL", Nothing)
+            End Try
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub WithoutRaceStudioASavedRegionIsStillCaptured()
+        Dim rs As New RaceStudioWindow()
+        Assert.False(rs.FindNow())
+        Assert.Equal(Rectangle.Empty, rs.ChannelPanelRegion())
+        Dim bmp As Bitmap = Nothing
+        Assert.False(rs.TryCaptureSessionsPanel(bmp))
+        Assert.True(rs.TryCapture(New Rectangle(0, 0, 40, 20), bmp))
+        Using bmp
+            Assert.Equal(New Size(40, 20), bmp.Size)
+        End Using
+    End Sub
+End Class
