@@ -19,7 +19,7 @@ Friend Module OverlayRenderer
     Private Const PeakSeconds As Double = 5
     ' The g circle's rim is 2 g, its inner ring 1 g.
     Private Const GScale As Double = 2
-    Private Const TrialNotice As String = "Trial: the overlay stops after 4 minutes"
+    Private Const TrialNotice As String = "Trial limit: 4 minutes"
 
 #Region "Text and shapes"
 

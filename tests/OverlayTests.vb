@@ -67,6 +67,16 @@ Public Class OverlayTests
     End Function
 
     <Fact>
+    Public Sub TrialMarkerFitsTheNarrowestOverlay()
+        ' 170 px is the overlay window's least width. The panel is centred clear of the right edge,
+        ' so only a marker running past the edge reaches it.
+        Using bmp = OverlayRenderer.RenderToBitmap(170, 120, Nothing, 0, New OverlaySettings(), Nothing, True)
+            Assert.True(bmp.GetPixel(12, 104).A > 0)
+            Assert.Equal(0, bmp.GetPixel(166, 104).A)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FormatsLapTimes()
         Assert.Equal("1:05.43", OverlayRenderer.FormatLapTime(65.432))
         Assert.Equal("1:00.00", OverlayRenderer.FormatLapTime(59.999))
