@@ -3,7 +3,8 @@ Imports System.Text
 
 ''' <summary>
 ''' Finds Race Studio 3 (or 2)'s main window and captures parts of it from the screen. Where
-''' Windows' window calls are missing (Mono), no window is reported instead of an error.
+''' Windows' window calls are missing (Mono), FindNow reports no window instead of an error, and
+''' the other calls, which need a window it found, are not reached.
 ''' </summary>
 Public Class RaceStudioWindow
 
@@ -71,21 +72,12 @@ Public Class RaceStudioWindow
     Public Function GetBounds() As Rectangle
         If handle = IntPtr.Zero AndAlso Not FindNow() Then Return Rectangle.Empty
         Dim r As NativeRect
-        Try
-            If Not GetWindowRect(handle, r) Then Return Rectangle.Empty
-        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
-            Return Rectangle.Empty
-        End Try
+        If Not GetWindowRect(handle, r) Then Return Rectangle.Empty
         Return Rectangle.FromLTRB(r.Left, r.Top, r.Right, r.Bottom)
     End Function
 
     Public Function IsMinimized() As Boolean
-        If handle = IntPtr.Zero Then Return False
-        Try
-            Return IsIconic(handle)
-        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
-            Return False
-        End Try
+        Return handle <> IntPtr.Zero AndAlso IsIconic(handle)
     End Function
 
     ''' <summary>
@@ -106,13 +98,7 @@ Public Class RaceStudioWindow
     Public Function TryCapture(region As Rectangle, ByRef bmp As Bitmap) As Boolean
         bmp = Nothing
         If region.Width <= 0 OrElse region.Height <= 0 Then Return False
-        If FindNow() Then
-            If IsMinimized() Then Return False
-            Try
-                If Not IsWindowVisible(handle) Then Return False
-            Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
-            End Try
-        End If
+        If FindNow() AndAlso (IsMinimized() OrElse Not IsWindowVisible(handle)) Then Return False
         Try
             bmp = ScreenCapture.CaptureRegion(region)
             Return True
@@ -130,11 +116,7 @@ Public Class RaceStudioWindow
 
     Private Shared Function ReadTitle(hWnd As IntPtr) As String
         Dim sb As New StringBuilder(512)
-        Try
-            GetWindowTextW(hWnd, sb, sb.Capacity)
-        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
-            Return ""
-        End Try
+        GetWindowTextW(hWnd, sb, sb.Capacity)
         Return sb.ToString()
     End Function
 
