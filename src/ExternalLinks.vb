@@ -8,15 +8,21 @@ Module ExternalLinks
     Private Const WebsiteUrl As String = "https://www.product.example"
     Private Const OnlineHelpUrl As String = "https://www.product.example/talvalin-help-center.html"
 
+    ' Opens a web address, a file or a folder in the program the desktop gives it. On Windows the
+    ' shell does it (UseShellExecute must be True for that; it defaults to False on .NET 8).
+    ' Mono can't shell-execute, so elsewhere the desktop's opener, xdg-open, is started with it.
+    Public Sub Open(target As String)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            Process.Start(New ProcessStartInfo With {.FileName = target, .UseShellExecute = True})
+        Else
+            Process.Start(New ProcessStartInfo("xdg-open", """" & target & """") With {.UseShellExecute = False})
+        End If
+    End Sub
+
     ' Open the product homepage
     Public Sub OpenWebsite()
         Try
-            ' UseShellExecute must be True for the shell to open a URL in the default browser; on
-            ' .NET 8 it defaults to False and starting a URL would throw.
-            Process.Start(New ProcessStartInfo With {
-                .FileName = WebsiteUrl,
-                .UseShellExecute = True
-            })
+            Open(WebsiteUrl)
         Catch ex As Exception
             MessageBox.Show("Unable to open the website." & vbCrLf & ex.Message,
                             "TalvaLin",
@@ -38,10 +44,7 @@ Module ExternalLinks
             ' CHECK ONLINE AVAILABILITY (1.5s)
             ' ================================
             If Await IsUrlReachableAsync(OnlineHelpUrl, 1500) Then
-                Process.Start(New ProcessStartInfo With {
-                    .FileName = OnlineHelpUrl,
-                    .UseShellExecute = True
-                })
+                Open(OnlineHelpUrl)
                 ' Returning here keeps the local file from opening as well.
                 Exit Function
             End If
@@ -55,10 +58,7 @@ Module ExternalLinks
         ' ================================
         Try
             If File.Exists(localHelpPath) Then
-                Process.Start(New ProcessStartInfo With {
-                    .FileName = localHelpPath,
-                    .UseShellExecute = True
-                })
+                Open(localHelpPath)
             Else
                 MessageBox.Show(
                 "Help could not be opened." & vbCrLf & vbCrLf &

@@ -279,9 +279,7 @@ Partial Public Class Form1
                         dlg.TopMost = Me.TopMost
                         Select Case dlg.ShowDialog(Me)
                             Case DialogResult.Yes
-                                Process.Start(New ProcessStartInfo With {
-                                    .FileName = UpdateChecker.SafeDownloadUrl(result.Info),
-                                    .UseShellExecute = True})
+                                ExternalLinks.Open(UpdateChecker.SafeDownloadUrl(result.Info))
                             Case DialogResult.No
                                 ' No is taken as skipping this version.
                                 settings.SkippedVersion = result.Info.Version

@@ -198,9 +198,7 @@ Public Class frmExportDone
     Private Sub PlayVideo()
         LetOthersInFront()
         Try
-            ' UseShellExecute is False by default in .NET, so it must be set for the file to
-            ' open in its associated player.
-            Process.Start(New ProcessStartInfo(videoPath) With {.UseShellExecute = True})
+            ExternalLinks.Open(videoPath)
         Catch ex As Exception
             Say("Couldn't play it: " & ex.Message)
         End Try
@@ -209,8 +207,12 @@ Public Class frmExportDone
     Private Sub ShowInExplorer()
         LetOthersInFront()
         Try
-            ' will open explorer with the file selected
-            Process.Start("explorer.exe", $"/select,""{videoPath}""")
+            ' will open explorer with the file selected; elsewhere the file's folder opens
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+                Process.Start("explorer.exe", $"/select,""{videoPath}""")
+            Else
+                ExternalLinks.Open(IO.Path.GetDirectoryName(videoPath))
+            End If
         Catch ex As Exception
             Say("Couldn't open Explorer: " & ex.Message)
         End Try
@@ -234,7 +236,7 @@ Public Class frmExportDone
         Try
             ' The browser opens first and Explorer second, so the Explorer window is in front,
             ' ready to drag from. If the browser fails to open, Explorer is not opened.
-            Process.Start(New ProcessStartInfo(url) With {.UseShellExecute = True})
+            ExternalLinks.Open(url)
             ShowInExplorer()
             Say($"Drag the video from Explorer into {site}. {tip}")
         Catch ex As Exception

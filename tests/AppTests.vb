@@ -4,6 +4,7 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>The program's start, video playback, the update check and Race Studio's window.</summary>
+<Collection("Local app data")>
 Public Class AppTests
 
     Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
@@ -78,6 +79,44 @@ Public Class AppTests
             End Try
         End Using
     End Function
+
+    <Fact>
+    Public Sub RecycleFileMovesTheVideoToTheTrash()
+        Dim data = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "talvalin_trash_" & Guid.NewGuid().ToString("N"))).FullName
+        Dim video = Path.Combine(data, "lap 1.mp4"), before = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", data)
+        Try
+            Using f As New Form1()
+                ' A second video of the same name is kept beside the first under another name.
+                For Each name In {"lap 1.mp4", "lap 1.2.mp4"}
+                    File.WriteAllText(video, name)
+                    Assert.True(CBool(GetType(Form1).GetMethod("RecycleFile", Hidden).Invoke(f, {video})))
+                    Assert.Equal(name, File.ReadAllText(Path.Combine(data, "Trash", "files", name)))
+                    Assert.Equal($"[Trash Info]|Path={data}/lap%201.mp4",
+                                 String.Join("|", File.ReadAllLines(Path.Combine(data, "Trash", "info", name & ".trashinfo")).Take(2)))
+                Next
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", before)
+            Directory.Delete(data, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OpenHandsTheAddressToTheDesktopsOpener()
+        ' With no desktop set, xdg-open hands the address to the command in BROWSER.
+        Dim seen = Path.GetTempFileName(), browser = seen & ".sh"
+        File.WriteAllText(browser, $"#!/bin/sh{vbLf}printf %s ""$1"" > ""{seen}""{vbLf}")
+        Process.Start("chmod", $"+x ""{browser}""").WaitForExit()
+        Environment.SetEnvironmentVariable("BROWSER", browser)
+        Try
+            ExternalLinks.Open("https://www.product.example/help")
+            Assert.True(WaitFor(Function() File.ReadAllText(seen) = "https://www.product.example/help", 10))
+        Finally
+            Environment.SetEnvironmentVariable("BROWSER", Nothing)
+            File.Delete(seen) : File.Delete(browser)
+        End Try
+    End Sub
 
     <Fact>
     Public Sub WithoutRaceStudioASavedRegionIsStillCaptured()
