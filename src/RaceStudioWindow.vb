@@ -2,9 +2,9 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 
 ''' <summary>
-''' Finds Race Studio 3 (or 2)'s main window and captures parts of it from the screen. Where
-''' Windows' window calls are missing (Mono), FindNow reports no window instead of an error, and
-''' the other calls, which need a window it found, are not reached.
+''' Finds Race Studio 3 (or 2)'s main window and captures parts of it from the screen. Under Mono
+''' the window calls come from the stand-in in stubs/user32; where they are missing, FindNow reports
+''' no window instead of an error, and the other calls, which need a window it found, are not reached.
 ''' </summary>
 Public Class RaceStudioWindow
 

@@ -103,19 +103,45 @@ Public Class AppTests
     End Sub
 
     <Fact>
-    Public Sub OpenHandsTheAddressToTheDesktopsOpener()
-        ' With no desktop set, xdg-open hands the address to the command in BROWSER.
-        Dim seen = Path.GetTempFileName(), browser = seen & ".sh"
-        File.WriteAllText(browser, $"#!/bin/sh{vbLf}printf %s ""$1"" > ""{seen}""{vbLf}")
+    Public Sub ExportDoneOpensTheVideoAndItsFolderThroughTheDesktop()
+        ' With no desktop set, xdg-open hands what it opens to the command in BROWSER.
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "talvalin_open_" & Guid.NewGuid().ToString("N"))).FullName
+        Dim seen = Path.Combine(folder, "seen.txt"), browser = Path.Combine(folder, "browser.sh"), video = Path.Combine(folder, "lap 1_clip.mp4")
+        File.WriteAllText(video, "")
+        File.WriteAllText(browser, $"#!/bin/sh{vbLf}echo ""$1"" >> ""{seen}""{vbLf}")
         Process.Start("chmod", $"+x ""{browser}""").WaitForExit()
         Environment.SetEnvironmentVariable("BROWSER", browser)
         Try
-            ExternalLinks.Open("https://www.product.example/help")
-            Assert.True(WaitFor(Function() File.ReadAllText(seen) = "https://www.product.example/help", 10))
+            Using dlg As New frmExportDone(video, 10)
+                For Each name In {"PlayVideo", "ShowInExplorer"}
+                    GetType(frmExportDone).GetMethod(name, Hidden).Invoke(dlg, Nothing)
+                Next
+            End Using
+            Assert.True(WaitFor(Function() File.Exists(seen) AndAlso File.ReadAllLines(seen).Length = 2, 10))
+            Assert.Equal({folder, video}, File.ReadAllLines(seen).OrderBy(Function(l) l.Length))
         Finally
             Environment.SetEnvironmentVariable("BROWSER", Nothing)
-            File.Delete(seen) : File.Delete(browser)
+            Directory.Delete(folder, True)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub FindsRaceStudiosWindowByItsTitle()
+        Using rs3 As New Form With {.Text = "Race Studio 3 [Track - Kärntenring - Kart 7 - 2024, May 18 2:03 PM]",
+                                   .StartPosition = FormStartPosition.Manual, .Bounds = New Rectangle(60, 50, 800, 600)}
+            rs3.Show()
+            Dim rs As New RaceStudioWindow()
+            Assert.True(WaitFor(Function() rs.FindNow(), 5))
+            Assert.Equal(#2024-05-18 14:03:00#, Rs3SessionTitle.TryParse(rs.GetTitle()).Start)
+            Assert.Equal("Kärntenring", Rs3SessionTitle.TryParse(rs.GetTitle()).Track)
+            Assert.False(rs.IsMinimized())
+            Dim b = rs.GetBounds()
+            Assert.Equal(New Point(60, 50), b.Location)
+            ' The channel list: the window's left quarter, below its title and toolbars.
+            Assert.Equal(New Rectangle(60, 170, b.Width \ 4, b.Height - 120), rs.ChannelPanelRegion())
+            rs3.Hide()
+            Assert.True(WaitFor(Function() Not rs.FindNow(), 5))
+        End Using
     End Sub
 
     <Fact>
