@@ -35,6 +35,8 @@ Partial Public Class Form1
             strStartupVideoPath = Nothing
         End If
         RestoreWindowSettings()
+        ' The video above showed the overlay before the saved overlay place was read.
+        PositionTelemetryOverlay()
         PositionControlsTogglePic()
 
         If Not startupLicenceChecked Then

@@ -500,6 +500,8 @@ Partial Public Class Form1
         SaveWindowSettings()
         captureTimer.Stop()
         mediaPlayer?.Stop()
+        ' The view lets go of the player first; otherwise, as its handle goes, it sets the disposed player's window.
+        videoView.MediaPlayer = Nothing
         mediaPlayer?.Dispose()
         libVLC?.Dispose()
         ocrReader?.Dispose()
@@ -513,13 +515,9 @@ Partial Public Class Form1
             ocrInspector.Close()
             ocrInspector = Nothing
         End If
-        ' Clean up cached icons.
-        For Each img As Image In iconCache.Values
-            img?.Dispose()
-        Next
-        iconCache.Clear()
-        ' This raises the FormClosing event, so any FormClosing handlers run after the player, OCR
-        ' engine and cached icons are already disposed.
+        ' The cached icons are left undisposed: the toggle picture and the buttons still show them.
+        ' This raises the FormClosing event, so any FormClosing handlers run after the player and OCR
+        ' engine are already disposed.
         MyBase.OnFormClosing(e)
     End Sub
 

@@ -105,11 +105,11 @@ Public Class OcrReader
         Return r.Height > 80
     End Function
 
-    ' Enlarges the image for Tesseract, which reads screen-sized text poorly (Speed less, for
-    ' time), and reads its lines.
+    ' Enlarges the image twice for Tesseract, which reads screen-sized text poorly, and reads its
+    ' lines (under libgdiplus three times blurs an 8 on screen into a 6).
     Private Function Recognise(bmp As Bitmap, mode As OcrMode, ByRef processed As Bitmap,
                                ByRef rawText As String, ByRef confidence As Single) As List(Of OcrLine)
-        Dim scale = If(mode = OcrMode.Speed, 2, 3)
+        Dim scale = 2
         processed = New Bitmap(bmp.Width * scale, bmp.Height * scale)
         processed.SetResolution(96 * scale, 96 * scale)
         Using g = Graphics.FromImage(processed)

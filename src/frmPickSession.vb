@@ -101,6 +101,8 @@ Public Class frmPickSession
         txtSearch.BorderStyle = BorderStyle.FixedSingle
         Dim searchHint As New ToolTip()
         searchHint.SetToolTip(txtSearch, "Search all sessions: driver, track or date")
+        ' Enter is the box's own key, so the accept button doesn't take it first.
+        AddHandler txtSearch.PreviewKeyDown, Sub(s, e) If e.KeyCode = Keys.Enter Then e.IsInputKey = True
         AddHandler txtSearch.KeyDown, Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               e.SuppressKeyPress = True
@@ -183,7 +185,7 @@ Public Class frmPickSession
         lblTitle.SetBounds(margin, CInt(14 * f), w - 2 * margin, CInt(34 * f))
         ' When the recorded-time line shows, everything below it moves down by 26 scaled
         ' pixels.
-        Dim recH As Integer = If(lblRecorded.Visible, CInt(26 * f), 0)
+        Dim recH As Integer = If(recordedStart.HasValue, CInt(26 * f), 0)
         lblRecorded.SetBounds(margin, CInt(50 * f), w - 2 * margin, CInt(24 * f))
         lblHelp.SetBounds(margin, CInt(50 * f) + recH, w - 2 * margin, CInt(46 * f))
 

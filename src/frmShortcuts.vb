@@ -125,7 +125,7 @@ Public Class frmShortcuts
         y = AddGroup("Playback", y,
                      Tuple.Create("Space", "Play / Pause"),
                      Tuple.Create("Left / Right", "Step back / forward 1 frame"),
-                     Tuple.Create("Up / Down", "Jump back / forward 1 second"),
+                     Tuple.Create("Up / Down", "Jump forward / back 1 second"),
                      Tuple.Create("PageUp / PageDown", "Jump forward / back 10 seconds"),
                      Tuple.Create("O", "Open video"))
         y = AddGroup("Sync & Window", y,

@@ -57,6 +57,28 @@ Public Class OcrTests
     End Sub
 
     <Fact>
+    Public Sub Plain_ReadsTheEightsOfARaceStudioRowOnScreen()
+        ' The row as the Race Studio stand-in draws it, captured from the screen: enlarged 3x,
+        ' libgdiplus blurred these 8s into 6s. The bottom right corner keeps clear of other tests' windows.
+        Dim value = ""
+        Using row As New Form With {.FormBorderStyle = FormBorderStyle.None, .StartPosition = FormStartPosition.Manual, .BackColor = Color.White,
+                                   .Font = New Font("Segoe UI", 9), .ClientSize = New Size(280, 22), .Location = Screen.PrimaryScreen.Bounds.Location + Screen.PrimaryScreen.Bounds.Size - New Size(280, 22)}
+            AddHandler row.Paint, Sub(s, e)
+                                      TextRenderer.DrawText(e.Graphics, "Sess T [s]", row.Font, New Rectangle(8, 0, 170, 22), Color.Black, TextFormatFlags.VerticalCenter)
+                                      TextRenderer.DrawText(e.Graphics, value, row.Font, New Rectangle(150, 0, 122, 22), Color.Black, TextFormatFlags.VerticalCenter Or TextFormatFlags.Right)
+                                  End Sub
+            row.Show()
+            For Each value In {"84.450", "808.800", "880.080"}
+                row.Refresh()
+                Dim region = row.RectangleToScreen(row.ClientRectangle)
+                Using bmp = ScreenCapture.CaptureRegion(region), r = ocr.Read(bmp, region, OcrMode.Plain)
+                    Assert.Equal(CLng(value.Replace(".", "")), r.TimeMs)
+                End Using
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Locate_PanelWithoutSessT_FindsNothing()
         Using bmp = Panel({"Lap T [s]", "23.456"}, {"RPM [rpm]", "8450"}, {"Gear [#]", "3"}, {"GPS Speed [km/h]", "88.3"})
             Dim region As New Rectangle(0, 0, bmp.Width, bmp.Height)

@@ -96,4 +96,24 @@ Public Class SessionTests
         WriteCsv("Thunderhill", "practice", start, 61, 600)
         Assert.Equal({"Thunderhill"}, New SessionFinder(Nothing, root).Search("thunderhill race", 10).Select(Function(s) s.Track))
     End Sub
+
+    <Fact>
+    Public Sub PickSession_EnterInTheSearchBoxSearches()
+        WriteCsv("Monza", "race", start, 61, 600)
+        Dim finder As New SessionFinder(Nothing, root)
+        Using picker As New frmPickSession(Nothing, "", AddressOf finder.Search, Nothing)
+            picker.Show()
+            Dim box = picker.Controls.OfType(Of TextBox)().Single()
+            box.Text = "monza"
+            ' Enter as the message loop hands it on: pre-processed first, then to the box.
+            Dim m = Message.Create(box.Handle, &H100, New IntPtr(Keys.Enter), IntPtr.Zero)
+            If box.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then box.WindowTarget.OnMessage(m)
+            Dim until = Date.UtcNow.AddSeconds(10)
+            Do Until picker.SelectedSession IsNot Nothing OrElse Date.UtcNow > until
+                Application.DoEvents()
+            Loop
+            Assert.Equal(DialogResult.None, picker.DialogResult)
+            Assert.Equal("Monza", picker.SelectedSession?.Track)
+        End Using
+    End Sub
 End Class
