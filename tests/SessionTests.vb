@@ -3,6 +3,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>Race Studio sessions in a data folder: CSV preambles and the finders over them.</summary>
+<Collection("Local app data")>
 Public Class SessionTests
     Implements IDisposable
 
@@ -111,6 +112,7 @@ Public Class SessionTests
             Dim until = Date.UtcNow.AddSeconds(10)
             Do Until picker.SelectedSession IsNot Nothing OrElse Date.UtcNow > until
                 Application.DoEvents()
+                Threading.Thread.Sleep(20)
             Loop
             Assert.Equal(DialogResult.None, picker.DialogResult)
             Assert.Equal("Monza", picker.SelectedSession?.Track)
