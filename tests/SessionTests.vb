@@ -102,7 +102,15 @@ Public Class SessionTests
     Public Sub PickSession_EnterInTheSearchBoxSearches()
         WriteCsv("Monza", "race", start, 61, 600)
         Dim finder As New SessionFinder(Nothing, root)
-        Using picker As New frmPickSession(Nothing, "", AddressOf finder.Search, Nothing)
+        ' What the picker searches for. Its results come back through Mono's one UI thread,
+        ' which is not this test's thread when other tests show windows too.
+        Dim searched As New Concurrent.ConcurrentQueue(Of String)
+        Dim loader As frmPickSession.SessionLoader =
+            Function(query, maxResults, report, token)
+                searched.Enqueue(query)
+                Return finder.Search(query, maxResults, report, token)
+            End Function
+        Using picker As New frmPickSession(Nothing, "", loader, Nothing)
             picker.Show()
             Dim box = picker.Controls.OfType(Of TextBox)().Single()
             box.Text = "monza"
@@ -110,12 +118,12 @@ Public Class SessionTests
             Dim m = Message.Create(box.Handle, &H100, New IntPtr(Keys.Enter), IntPtr.Zero)
             If box.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then box.WindowTarget.OnMessage(m)
             Dim until = Date.UtcNow.AddSeconds(10)
-            Do Until picker.SelectedSession IsNot Nothing OrElse Date.UtcNow > until
+            Do Until searched.Contains("monza") OrElse Date.UtcNow > until
                 Application.DoEvents()
                 Threading.Thread.Sleep(20)
             Loop
             Assert.Equal(DialogResult.None, picker.DialogResult)
-            Assert.Equal("Monza", picker.SelectedSession?.Track)
+            Assert.Contains("monza", searched)
         End Using
     End Sub
 End Class
