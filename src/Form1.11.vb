@@ -84,8 +84,7 @@ Partial Public Class Form1
         foundSession = Nothing
         sessionFilePath = SettingsStore.LoadVideoSettings(currentVideoPath).SessionFilePath
         If Not String.IsNullOrWhiteSpace(sessionFilePath) AndAlso File.Exists(sessionFilePath) Then
-            foundSession = Await Task.Run(Function() If(Path.GetExtension(sessionFilePath).Equals(".csv", StringComparison.OrdinalIgnoreCase),
-                                                         CsvSessionReader.ReadSessionInfo(sessionFilePath), XrkReader.ReadSessionInfo(sessionFilePath)))
+            foundSession = Await Task.Run(Function() SessionFinder.GetInfo(sessionFilePath, 0))
         End If
         ' Only a saved link counts as matched. A matched session skips both RaceStudio and the
         ' time search, and assistTitle is left as it was.

@@ -660,7 +660,7 @@ Public Class SessionFinder
         End SyncLock
     End Sub
 
-    Private Shared Function GetInfo(file As String, ByRef readBudget As Integer) As SessionInfo
+    Friend Shared Function GetInfo(file As String, ByRef readBudget As Integer) As SessionInfo
         EnsureCacheLoaded()
         Dim info As IO.FileInfo
         Try
