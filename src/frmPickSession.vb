@@ -375,6 +375,7 @@ Public Class frmPickSession
         SetStatus(If(query = "", "Looking for older sessions...", $"Searching for ""{query}""..."))
 
         Dim lastUpdate As Long = 0
+        Dim finished As Boolean = False
         Dim report = CType(
             Sub(filesDone As Integer, filesTotal As Integer, sessionsFound As Integer)
                 Dim now As Long = Environment.TickCount
@@ -392,8 +393,9 @@ Public Class frmPickSession
                     BeginInvoke(CType(Sub()
                                           ' Checked again on the UI thread, so a superseded
                                           ' search cannot overwrite the status of the one that
-                                          ' replaced it.
-                                          If token.IsCancellationRequested Then Return
+                                          ' replaced it, and a late report cannot overwrite this
+                                          ' search's final status.
+                                          If token.IsCancellationRequested OrElse finished Then Return
                                           SetStatus($"Reading sessions... {sessionsFound} found " &
                                                      $"({filesDone} of {filesTotal} files)")
                                       End Sub, Action))
@@ -409,6 +411,7 @@ Public Class frmPickSession
         Catch
             found = Nothing
         End Try
+        finished = True
         ' A cancelled run returns before SetBusy(False) and before touching the list. The
         ' newer search that cancelled it owns the buttons, status and list from here on.
         If IsDisposed OrElse token.IsCancellationRequested Then Return

@@ -98,32 +98,58 @@ Public Class SessionTests
         Assert.Equal({"Thunderhill"}, New SessionFinder(Nothing, root).Search("thunderhill race", 10).Select(Function(s) s.Track))
     End Sub
 
+    ''' <summary>Holds what an Await hands back until the test runs it.</summary>
+    Private Class HeldContext
+        Inherits Threading.SynchronizationContext
+        Public ReadOnly Held As New Concurrent.ConcurrentQueue(Of Action)
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            Held.Enqueue(Sub() d(state))
+        End Sub
+    End Class
+
     <Fact>
-    Public Sub PickSession_EnterInTheSearchBoxSearches()
+    Public Sub PickSession_EnterInTheSearchBoxSearchesAndEndsOnTheCount()
         WriteCsv("Monza", "race", start, 61, 600)
         Dim finder As New SessionFinder(Nothing, root)
-        ' What the picker searches for. Its results come back through Mono's one UI thread,
-        ' which is not this test's thread when other tests show windows too.
         Dim searched As New Concurrent.ConcurrentQueue(Of String)
         Dim loader As frmPickSession.SessionLoader =
             Function(query, maxResults, report, token)
                 searched.Enqueue(query)
                 Return finder.Search(query, maxResults, report, token)
             End Function
+        Dim before = Threading.SynchronizationContext.Current
         Using picker As New frmPickSession(Nothing, "", loader, Nothing)
             picker.Show()
             Dim box = picker.Controls.OfType(Of TextBox)().Single()
+            Dim status = picker.Controls.OfType(Of Label)().Single(Function(l) l.Text = "0 sessions shown.")
             box.Text = "monza"
-            ' Enter as the message loop hands it on: pre-processed first, then to the box.
-            Dim m = Message.Create(box.Handle, &H100, New IntPtr(Keys.Enter), IntPtr.Zero)
-            If box.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then box.WindowTarget.OnMessage(m)
+            ' The search's result comes back here, not through Mono's one UI thread, which is
+            ' not this test's thread when other tests show windows too.
+            Dim held As New HeldContext()
+            Threading.SynchronizationContext.SetSynchronizationContext(held)
+            Try
+                ' Enter as the message loop hands it on: pre-processed first, then to the box.
+                Dim m = Message.Create(box.Handle, &H100, New IntPtr(Keys.Enter), IntPtr.Zero)
+                If box.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then box.WindowTarget.OnMessage(m)
+            Finally
+                Threading.SynchronizationContext.SetSynchronizationContext(before)
+            End Try
+            Assert.Equal(DialogResult.None, picker.DialogResult)
             Dim until = Date.UtcNow.AddSeconds(10)
-            Do Until searched.Contains("monza") OrElse Date.UtcNow > until
-                Application.DoEvents()
+            Do While held.Held.IsEmpty AndAlso status.Text.StartsWith("Searching") AndAlso Date.UtcNow < until
                 Threading.Thread.Sleep(20)
             Loop
-            Assert.Equal(DialogResult.None, picker.DialogResult)
             Assert.Contains("monza", searched)
+            ' The result first, then the search's last progress line, posted to the window.
+            Dim pending As Action = Nothing
+            While held.Held.TryDequeue(pending)
+                pending()
+            End While
+            For i = 1 To 5
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Next
+            Assert.Equal("1 sessions shown.", status.Text)
         End Using
     End Sub
 End Class
