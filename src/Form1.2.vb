@@ -429,7 +429,13 @@ Partial Public Class Form1
             .Lon = lon,
             .Heading = LineCrossings.HeadingAt(assistData, lat, lon),
             .SavedAt = DateTime.Now}
-        StartFinishStore.Save(point)
+        Try
+            StartFinishStore.Save(point)
+        Catch ex As Exception
+            ' A store that can't be read or written is left as it was, and the step stays open.
+            assistWindow.SetChecks(Cross & "  TalvaLin couldn't save the start/finish line: " & ex.Message)
+            Return
+        End Try
         AssistSyncTo(point, True)
     End Sub
 

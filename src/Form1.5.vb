@@ -471,9 +471,12 @@ Partial Public Class Form1
             ' ocrReader is left as Nothing if this fails, so everything that reads it has to allow
             ' for there being no OCR engine.
             ocrReader = New OcrReader(t)
-            lblStatus.Text = "Ready"
-            lblStatus.BackColor = Color.FromArgb(200, 200, 200)
-            lblStatus.ForeColor = Color.Black
+            ' A saved capture region keeps its "Region OK" status.
+            If captureRegion = Rectangle.Empty Then
+                lblStatus.Text = "Ready"
+                lblStatus.BackColor = Color.FromArgb(200, 200, 200)
+                lblStatus.ForeColor = Color.Black
+            End If
         Catch ex As Exception
             MessageBox.Show("Tesseract init failed: " & ex.Message &
                             vbCrLf & "Ensure tessdata\eng.traineddata exists.",

@@ -191,13 +191,15 @@ Partial Public Class Form1
                     File.Move(stagedPath, sourcePath)
                     newPath = sourcePath
                 Else
-                    newPath = UniqueVideoName(folder, baseName & "_trimmed", extension)
-                    File.Move(stagedPath, newPath)
+                    Dim uniquePath = UniqueVideoName(folder, baseName & "_trimmed", extension)
+                    File.Move(stagedPath, uniquePath)
+                    newPath = uniquePath
                     savedAs = $"The original was kept, so the trimmed video was saved as {Path.GetFileName(newPath)}."
                 End If
             Else
-                newPath = UniqueVideoName(folder, baseName & "_trimmed", extension)
-                File.Move(stagedPath, newPath)
+                Dim uniquePath = UniqueVideoName(folder, baseName & "_trimmed", extension)
+                File.Move(stagedPath, uniquePath)
+                newPath = uniquePath
             End If
         Catch ex As Exception
             savedAs = $"The trimmed video was made, but couldn't be renamed: it's {Path.GetFileName(newPath)}." & vbCrLf & ex.Message

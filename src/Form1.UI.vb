@@ -370,6 +370,7 @@ Partial Public Class Form1
                 Else
                     Me.WindowState = FormWindowState.Maximized
                 End If
+                Return True
 
             Case Keys.O
                 OpenVideoFile("")
@@ -608,7 +609,8 @@ Partial Public Class Form1
     Private Sub SaveWindowSettings()
         Dim app = SettingsStore.LoadAppSettings()
         ' When maximised or minimised, RestoreBounds supplies the normal-state bounds, so a
-        ' screen-filling size is not saved.
+        ' screen-filling size is not saved. Those bounds take in the frame, which is taken off to
+        ' give the client size.
         If Me.WindowState = FormWindowState.Normal Then
             app.Window = New WindowSettings With {
                     .Left = Me.Left,
@@ -625,8 +627,8 @@ Partial Public Class Form1
             app.Window = New WindowSettings With {
                     .Left = Me.RestoreBounds.Left,
                     .Top = Me.RestoreBounds.Top,
-                    .ClientWidth = Me.RestoreBounds.Width,
-                    .ClientHeight = Me.RestoreBounds.Height,
+                    .ClientWidth = Me.RestoreBounds.Width - Me.SizeFromClientSize(Size.Empty).Width,
+                    .ClientHeight = Me.RestoreBounds.Height - Me.SizeFromClientSize(Size.Empty).Height,
                     .TopMost = Me.TopMost,
                     .ControlsVisible = Me.controlsVisible,
                     .Volume = If(mediaPlayer IsNot Nothing AndAlso mediaPlayer.Volume >= 0, mediaPlayer.Volume, lastVolume),

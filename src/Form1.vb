@@ -337,6 +337,7 @@ Partial Public Class Form1
         Catch
             ShowVideoStatus("Speed change failed", 900)
         End Try
+        UpdatePlaybackSpeedMenuChecks()
     End Sub
 
     Private Sub ResetPlaybackSpeed()

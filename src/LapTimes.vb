@@ -213,7 +213,7 @@ Public Class DeltaTrace
             Dim referenceCount As Integer = lapReference.X.Length
             Dim lapStart As Double = data.LapStarts(lap)
             Dim lapEnd As Double = If(lap + 1 < data.LapStarts.Count, data.LapStarts(lap + 1), data.DurationSeconds)
-            Dim firstSample As Integer = Math.Max(0, CInt(Math.Floor(lapStart / period)))
+            Dim firstSample As Integer = Math.Max(0, CInt(Math.Ceiling(lapStart / period)))
             ' The -1 drops the sample at or past the lap end: period 0.1 and lapEnd 60.0 give
             ' samples up to 599. The last lap ends at DurationSeconds.
             Dim lastSample As Integer = Math.Min(data.Samples.Length - 1, CInt(Math.Ceiling(lapEnd / period)) - 1)

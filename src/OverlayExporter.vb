@@ -328,7 +328,7 @@ Public NotInheritable Class OverlayExporter
             ' stamp without a zone is read as UTC.
             If DateTimeOffset.TryParse(stamp.Groups(1).Value, Globalization.CultureInfo.InvariantCulture,
                                        Globalization.DateTimeStyles.AssumeUniversal, moment) Then _
-                creation = String.Format("-metadata creation_time={0:yyyy-MM-ddTHH:mm:ss.ffffff}Z ",
+                creation = String.Format(Globalization.CultureInfo.InvariantCulture, "-metadata creation_time={0:yyyy-MM-ddTHH:mm:ss.ffffff}Z ",
                                          moment.ToUniversalTime().AddSeconds(keepStart))
         End If
         Dim args As String =

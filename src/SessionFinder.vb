@@ -105,10 +105,12 @@ Public Class SessionFinder
         ' don't abort before recent days.
         Dim emptyTitle As New Rs3SessionTitle With {.Track = "", .Vehicle = "",
                                                     .Start = DateTime.MinValue}
-        ' This replaces the instance's MaxFolders value.
+        ' The wide cap holds for this walk only; the instance's own MaxFolders comes back after it.
+        Dim folderCap = MaxFolders
         MaxFolders = 5000
         foldersVisited = 0
         Dim folders = ResolveFolders(root, fields, 0, emptyTitle)
+        MaxFolders = folderCap
         Dim cutoff = DateTime.UtcNow.AddDays(-maxAgeDays)
         Dim candidates = CollectCandidates(folders, emptyTitle) _
             .Where(Function(c) c.Modified >= cutoff) _
@@ -261,6 +263,8 @@ Public Class SessionFinder
         ' widened end. For example, a 23:58 start with a 10 minute length and a 65 minute global
         ' slack also pulls in the next day's folder, because 23:58 + 10 + 65 min falls at 01:13.
         Dim candidateDates = starts.SelectMany(Function(s) {(s - slackGlobal).Date, s.Date, (s + length + slackGlobal).Date}).Distinct()
+        ' The wide cap holds for these walks only; the instance's own MaxFolders comes back after them.
+        Dim folderCap = MaxFolders
         For Each d In candidateDates
             Dim fakeTitle As New Rs3SessionTitle With {.Track = "", .Vehicle = "",
                                                        .Start = d.AddHours(12)}
@@ -273,6 +277,7 @@ Public Class SessionFinder
                 If Not candidatesByPath.ContainsKey(key) Then candidatesByPath(key) = c
             Next
         Next
+        MaxFolders = folderCap
         ' Cutoff: a file last written more than 12 hours before the earliest
         ' window start (less slack) can't hold the session.
         Dim archiveCutoff = starts.Min().ToUniversalTime() - slackGlobal

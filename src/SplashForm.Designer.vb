@@ -8,6 +8,8 @@ Partial Class SplashForm
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            ' The splash image holds its file open until it is disposed.
+            If disposing Then pic.Image?.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

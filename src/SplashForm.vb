@@ -68,6 +68,8 @@ Public Class SplashForm
         BackColor = Color.Black
         TopMost = True
         ShowInTaskbar = False
+        ' Starts clear for the fade-in.
+        Opacity = 0
 
         Controls.Add(pic)
 

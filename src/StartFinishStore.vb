@@ -28,23 +28,26 @@ Public Module StartFinishStore
         Return Path.Combine(folder, "StartFinishLines.json")
     End Function
 
-    Public Function LoadAll() As List(Of StartFinishPoint)
+    ' A file that can't be read counts as no lines, unless the caller is about to write over it:
+    ' then the error is thrown, so the saved lines are not lost.
+    Public Function LoadAll(Optional forSave As Boolean = False) As List(Of StartFinishPoint)
         Try
             Dim storePath = StartFinishStore.StorePath()
             If File.Exists(storePath) Then
                 Dim loaded = JsonSerializer.Deserialize(Of List(Of StartFinishPoint))(File.ReadAllText(storePath))
                 If loaded IsNot Nothing Then Return loaded
             End If
-        Catch
+        Catch When Not forSave
         End Try
         Return New List(Of StartFinishPoint)()
     End Function
 
     Public Sub Save(point As StartFinishPoint)
-        Dim existing = LoadAll()
+        Dim existing = LoadAll(True)
         ' A start and finish line from the same track replaces the earlier
-        ' one rather than piling up alongside it.
-        existing.RemoveAll(Function(p) String.Equals(p.Track, point.Track, StringComparison.OrdinalIgnoreCase) OrElse
+        ' one rather than piling up alongside it. Lines without a track name
+        ' are matched by distance alone.
+        existing.RemoveAll(Function(p) (point.Track <> "" AndAlso String.Equals(p.Track, point.Track, StringComparison.OrdinalIgnoreCase)) OrElse
                                             LineCrossings.DistanceMetres(p.Lat, p.Lon, point.Lat, point.Lon) < SameTrackMetres)
         existing.Add(point)
         File.WriteAllText(StorePath(), JsonSerializer.Serialize(existing, JsonOptions))

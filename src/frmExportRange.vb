@@ -244,12 +244,14 @@ Public Class frmExportRange
 
         AddHandler btnStart.Click, AddressOf OnStartButton
         AddHandler btnEnd.Click, AddressOf OnEndButton
-        ' Typing a start locks it, so the timer stops overwriting what is typed.
+        ' Typing a start locks it, so the timer stops overwriting what is typed. A typed time that
+        ' can be read becomes the start or end, and the length follows it.
         AddHandler txtStart.TextChanged,
             Sub()
                 If Not updatingText Then
                     rbCustom.Checked = True
                     startLocked = True
+                    If TryParseClock(txtStart.Text, startSeconds) Then SetText(txtLength, FormatLength(endSeconds - startSeconds))
                 End If
             End Sub
         AddHandler txtEnd.TextChanged,
@@ -257,6 +259,7 @@ Public Class frmExportRange
                 If Not updatingText Then
                     rbCustom.Checked = True
                     endLocked = True
+                    If TryParseClock(txtEnd.Text, endSeconds) Then SetText(txtLength, FormatLength(endSeconds - startSeconds))
                 End If
             End Sub
         AddHandler txtLength.TextChanged, AddressOf OnLengthTyped

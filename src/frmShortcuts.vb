@@ -209,10 +209,11 @@ Public Class frmShortcuts
                 If IO.File.Exists(p) Then
                     Using fs As New IO.FileStream(p, IO.FileMode.Open, IO.FileAccess.Read)
                         ' Image.FromStream needs its stream open for the image's whole lifetime,
-                        ' so the image is cloned and the original disposed; the clone outlives the
-                        ' Using blocks and the file is released.
+                        ' and a clone may still read from it, so the pixels are copied into a new
+                        ' bitmap and the original disposed; the copy outlives the Using blocks and
+                        ' the file is released.
                         Using img As Image = Image.FromStream(fs)
-                            picLogo.Image = CType(img.Clone(), Image)
+                            picLogo.Image = New Bitmap(img)
                         End Using
                         Exit For
                     End Using

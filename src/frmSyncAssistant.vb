@@ -105,7 +105,11 @@ Public Class frmSyncAssistant
         lblChecks.Text = ""
         ' This disposes the previous step's content.
         SetContent(Nothing)
-        flpOptions.Controls.Clear()
+        ' The previous step's links are disposed with their own fonts, not only removed.
+        For Each link As Control In flpOptions.Controls.Cast(Of Control)().ToArray()
+            link.Font.Dispose()
+            link.Dispose()
+        Next
         nextAction = Nothing
         backAction = Nothing
         btnNext.Visible = False

@@ -86,6 +86,15 @@ Public Class AssistTests
             Dim far = Lapped(30)
             far.Samples = far.Samples.Select(Function(s) New TelemetrySample With {.Lat = s.Lat + 1, .Lon = s.Lon}).ToArray()
             Assert.Null(StartFinishStore.FindFor(far))
+            ' Lines saved without a track name are kept apart by distance alone.
+            StartFinishStore.Save(New StartFinishPoint With {.Lat = line.Item1, .Lon = line.Item2})
+            StartFinishStore.Save(New StartFinishPoint With {.Lat = line.Item1 + 1, .Lon = line.Item2})
+            Assert.NotNull(StartFinishStore.FindFor(Lapped(30)))
+            ' A store that can't be read is not written over.
+            Dim store = Path.Combine(scratch, "TalvaLin", "StartFinishLines.json")
+            File.WriteAllText(store, "[{""Track"": ""Loop"", ""Lat"": 52.0")
+            Assert.ThrowsAny(Of Exception)(Sub() StartFinishStore.Save(New StartFinishPoint With {.Track = "Other", .Lat = 10, .Lon = 10}))
+            Assert.Equal("[{""Track"": ""Loop"", ""Lat"": 52.0", File.ReadAllText(store))
         Finally
             Environment.SetEnvironmentVariable("XDG_DATA_HOME", before)
             Try : Directory.Delete(scratch, True) : Catch : End Try

@@ -71,6 +71,17 @@ Public Class ExportTests
         Assert.Null(Await OverlayExporter.TrimCopyAsync(f, trimmed, 2, 4, Nothing, CancellationToken.None))
         Assert.InRange(OverlayExporter.ProbeVideo(ffmpeg, trimmed).DurationSeconds, 1.9, 2.25)
         Assert.Equal(#2024-05-18 10:00:02#, OverlayExporter.EmbeddedCreationTime(trimmed).Value)
+        ' Where the culture's time separator is not a colon, the time is still written. The trim
+        ' takes the culture with it, and this thread gets its own back before waiting.
+        Dim culture = CultureInfo.CurrentCulture, trimming As Task(Of String)
+        CultureInfo.CurrentCulture = New CultureInfo("fi-FI")
+        Try
+            trimming = OverlayExporter.TrimCopyAsync(f, Out("fi.mp4"), 2, 4, Nothing, CancellationToken.None)
+        Finally
+            CultureInfo.CurrentCulture = culture
+        End Try
+        Assert.Null(Await trimming)
+        Assert.Equal(#2024-05-18 10:00:02#, OverlayExporter.EmbeddedCreationTime(Out("fi.mp4")).Value)
         Assert.Equal("There would be nothing left of the video.",
                      Await OverlayExporter.TrimCopyAsync(f, Out("none.mp4"), 2, 2.4, Nothing, CancellationToken.None))
     End Function
@@ -179,6 +190,16 @@ Public Class ExportTests
                            End Sub)
         AssertChoice(c, 5, 15.5, "clip_720p")
         Assert.Equal(1280, c.OutputWidth)
+        ' A typed start or end is taken at once: the length follows it, and so does the end that
+        ' follows the video.
+        Choose(20, Sub(f)
+                       Dim boxes = f.Controls.OfType(Of TextBox)().ToArray()
+                       boxes(0).Text = "0:05"
+                       GetType(frmExportRange).GetMethod("OnTick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty})
+                       Assert.Equal({"0:20.0", "15"}, {boxes(1).Text, boxes(2).Text})
+                       boxes(1).Text = "0:40"
+                       Assert.Equal("35", boxes(2).Text)
+                   End Sub)
         c = Choose(20, Sub(f)
                            Radio(f, "The whole video").Checked = True
                            f.Controls.OfType(Of CheckBox)().First(Function(b) b.Text.StartsWith("Include")).Checked = False
