@@ -15,7 +15,7 @@ Partial Public Class Form1
 #Region "Members"
 
     '===================================================================
-    ' Fields — grouped by province
+    ' Fields — grouped by area
     '===================================================================
 
     ' Telemetry & Race Studio Integration
@@ -66,7 +66,7 @@ Partial Public Class Form1
     ' Toast Notification
     Private WithEvents tmrToast As New System.Windows.Forms.Timer()
 
-    ' Telemetry overlay (Workstream 5)
+    ' Telemetry overlay
     Private telemetryOverlayVisible As Boolean = False
     Private WithEvents mnuLoadTelemetry As New ToolStripMenuItem("Load Telemetry CSV...")
     Private WithEvents mnuToggleTelemetry As New ToolStripMenuItem("Show Telemetry Overlay")
@@ -77,7 +77,7 @@ Partial Public Class Form1
     Private linkingInProgress As Boolean = False
     Private indexRunning As Boolean = False
 
-    ' Feature: SYNC at line / Sync Assistant
+    ' Sync Assistant
     Private WithEvents mnuSyncAtLine As New ToolStripMenuItem("Sync Assistant...")
     Private assistTrackedRows As Rectangle = Rectangle.Empty
     Private assistEngineNote As String = ""
@@ -88,8 +88,10 @@ Partial Public Class Form1
     Private WithEvents mnuTrimAfter As New ToolStripMenuItem("Cut Off Everything After Here...")
     Private updateCheckRunning As Boolean = False
 
-    ' Crash fix:
-
+    ''' <summary>
+    ''' Declared WithEvents so methods with Handles clauses attach to whatever instance is assigned
+    ''' here; assigning a new item moves those handlers off the old one.
+    ''' </summary>
     Private WithEvents lapTicks As New LapTickStrip With {.Height = 9}
     Private isScrubbing As Boolean = False
     ''' <summary>
