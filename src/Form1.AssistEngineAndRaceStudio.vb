@@ -56,7 +56,7 @@ Partial Public Class Form1
             assistEngineNote = String.Format(
                 "{0}  Engine stop found at {1} in the video ({2}). " &
                 "Suggested offset {3:F2} s.",
-                ChrW(&H2714), FormatClock(found.VideoStopSeconds), strength, found.OffsetSeconds)
+                Tick, FormatClock(found.VideoStopSeconds), strength, found.OffsetSeconds)
             ' The existing offset is shown only when it is set and belongs to this same session
             ' file. The path comparison ignores case.
             If assistOldOffset <> 0 AndAlso String.Equals(assistOldSession, data.SourcePath,
@@ -65,7 +65,7 @@ Partial Public Class Form1
             End If
         Else
             assistSuggestedOffset = Nothing
-            assistEngineNote = $"{ChrW(&H26A0)}  " & If(problem Is Nothing,
+            assistEngineNote = $"{Warn}  " & If(problem Is Nothing,
                 "No engine stop could be matched. The video may end before the engine was " &
                 "switched off, or the sound may be too noisy. Use the steps below instead.",
                 "The sound couldn't be read: " & problem)
@@ -98,38 +98,38 @@ Partial Public Class Form1
             Dim checks As New List(Of String)
             Dim ready = False
             If reading Is Nothing Then
-                checks.Add($"{ChrW(&H25CB)}  Waiting for Race Studio to be open (and not minimised)")
+                checks.Add($"{Waiting}  Waiting for Race Studio to be open (and not minimised)")
             Else
-                checks.Add($"{ChrW(&H2714)}  Race Studio is open")
+                checks.Add($"{Tick}  Race Studio is open")
                 If Not reading.RowsSeen Then
-                    checks.Add($"{ChrW(&H25CB)}  Looking for GPS Latitude and GPS Longitude " &
+                    checks.Add($"{Waiting}  Looking for GPS Latitude and GPS Longitude " &
                                "in Race Studio's channel list...")
                 ElseIf Not reading.Found Then
                     If reading.FromLatLon Then
-                        checks.Add($"{ChrW(&H2714)}  Found the cursor position " &
+                        checks.Add($"{Tick}  Found the cursor position " &
                                    $"in Race Studio:  {FormatPosition(reading.Lat, reading.Lon)}")
-                        checks.Add($"{ChrW(&H2716)}  That's {FormatDistance(reading.DistanceToPath)} " &
+                        checks.Add($"{Cross}  That's {FormatDistance(reading.DistanceToPath)} " &
                                    "from where the vehicle went in this session. Is Race Studio " &
                                    "showing this track?")
                     Else
-                        checks.Add($"{ChrW(&H25CB)}  Looking for GPS Latitude and GPS Longitude " &
+                        checks.Add($"{Waiting}  Looking for GPS Latitude and GPS Longitude " &
                                    "in Race Studio's channel list...")
                     End If
                 Else
                     If reading.FromLatLon Then
-                        checks.Add($"{ChrW(&H2714)}  Found the cursor position " &
+                        checks.Add($"{Tick}  Found the cursor position " &
                                    $"in Race Studio:  {FormatPosition(reading.Lat, reading.Lon)}")
                     Else
-                        checks.Add($"{ChrW(&H2714)}  Found the cursor in Race Studio at session " &
+                        checks.Add($"{Tick}  Found the cursor in Race Studio at session " &
                                    $"time {reading.SessionTime:F3} s (same session as this video)")
                     End If
-                    checks.Add($"{ChrW(&H2714)}  It's on this session's track")
+                    checks.Add($"{Tick}  It's on this session's track")
                     Dim crossings = LineCrossings.Find(assistData, reading.Lat, reading.Lon)
                     If crossings.Count = 0 Then
-                        checks.Add($"{ChrW(&H2716)}  The vehicle never crosses a line there. " &
+                        checks.Add($"{Cross}  The vehicle never crosses a line there. " &
                                    "Click on the track itself, on the start/finish line.")
                     Else
-                        checks.Add($"{ChrW(&H2714)}  The vehicle crosses a line there " &
+                        checks.Add($"{Tick}  The vehicle crosses a line there " &
                                    $"{crossings.Count} time{If(crossings.Count = 1, "", "s")} in this session")
                         ready = True
                     End If
@@ -174,8 +174,7 @@ Partial Public Class Form1
         Using image
             lines = Await Task.Run(Function() reader.ReadLines(image, OcrMode.Speed))
         End Using
-        Dim data = assistData
-        Dim result = LineCrossings.InterpretPanel(lines, data)
+        Dim result = LineCrossings.InterpretPanel(lines, assistData)
         If result.RowsSeen AndAlso result.FromLatLon Then
             ' Shift the found rows from screen-grab coordinates back to panel ones.
             Dim rows = result.RowsBounds

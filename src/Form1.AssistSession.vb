@@ -223,7 +223,7 @@ Partial Public Class Form1
             noOverlayReason = "No overlay: the video isn't synced to its data yet (More > Sync Assistant)."
         End If
         exportDialog = New frmExportRange(If(hasTelemetry, telemetryData, Nothing),
-                                          videoOffsetSeconds, Function() GetSyncedVideoPositionSeconds(),
+                                          videoOffsetSeconds, Function() GetVideoPositionSeconds(),
                                           mediaPlayer.Length / 1000.0, trialMode, noOverlayReason)
         exportDialog.TopMost = TopMost
         AddHandler exportDialog.ExportChosen, AddressOf OnExportChosen

@@ -122,7 +122,7 @@ Partial Public Class Form1
             End If
         Else
             ' XRK reading unavailable: fall back to the manual picker.
-            CType(mnuLoadTelemetry, ToolStripItem).PerformClick()
+            mnuLoadTelemetry.PerformClick()
         End If
     End Sub
 

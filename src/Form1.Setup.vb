@@ -92,7 +92,7 @@ Partial Public Class Form1
     ''' Declared WithEvents so methods with Handles clauses attach to whatever instance is assigned
     ''' here; assigning a new item moves those handlers off the old one.
     ''' </summary>
-    Private WithEvents lapTicks As New LapTickStrip With {.Height = 9}
+    Private WithEvents lapTicks As New LapTickStrip With {.Height = LapStripHeight}
     Private isScrubbing As Boolean = False
     ''' <summary>
     ''' This starts at -1, which is outside the range of real millisecond positions.
@@ -277,7 +277,7 @@ Partial Public Class Form1
 
         Me.Controls.Add(pnlControls)
 
-        ' Load capture region from registry if exists.
+        ' Load capture region from the settings if one is saved.
         captureRegion = SettingsStore.LoadCaptureRegion()
         captureRegionRel = SettingsStore.LoadCaptureRegionRelative()
         ' Only the absolute capture region decides the "Region OK" status. The relative region

@@ -199,7 +199,7 @@ Partial Public Class Form1
         If Not RanDuringVideo(session, vStart) Then
             For Each shift As Integer In TimeZoneShifts
                 If RanDuringVideo(session, vStart.AddMinutes(shift)) Then
-                    Return String.Format("{0}  The video was recorded at {1:h:mm tt} by this computer's clock, and this session ran {2}: ", "✔", vStart, ran) &
+                    Return String.Format("{0}  The video was recorded at {1:h:mm tt} by this computer's clock, and this session ran {2}: ", Tick, vStart, ran) &
                         String.Format("{0} min apart. That's normal when the track (or the logger or camera clock) is on a different time zone.", Math.Abs(shift))
                 End If
             Next
@@ -210,14 +210,14 @@ Partial Public Class Form1
             ' under a minute is still reported as 1 min.
             If vStart > sEnd OrElse vEnd < sStart Then
                 Dim gap As TimeSpan = If(vEnd < sStart, sStart - vEnd, vStart - sEnd)
-                Return String.Format("{0}  The video was recorded {1:h:mm}-{2:h:mm tt}, {3} min ", "✔", vStart, vEnd, Math.Max(1, CInt(gap.TotalMinutes))) &
+                Return String.Format("{0}  The video was recorded {1:h:mm}-{2:h:mm tt}, {3} min ", Tick, vStart, vEnd, Math.Max(1, CInt(gap.TotalMinutes))) &
                     String.Format("{0} this session ({1}). Camera and logger clocks often differ by a few minutes.", If(vEnd < sStart, "before", "after"), ran)
             End If
         End If
         If RanDuringVideo(session, vStart) Then
-            Return String.Format("{0}  The video was recorded at {1:h:mm tt}, while this session was running ({2}).", "✔", vStart, ran)
+            Return String.Format("{0}  The video was recorded at {1:h:mm tt}, while this session was running ({2}).", Tick, vStart, ran)
         Else
-            Return String.Format("{0}  The video was recorded {1:ddd d MMM 'at' h:mm tt}, but this session ran {2}. ", "⚠", vStart, ran) &
+            Return String.Format("{0}  The video was recorded {1:ddd d MMM 'at' h:mm tt}, but this session ran {2}. ", Warn, vStart, ran) &
                 "Make sure it's the right one (camera clocks can be wrong)."
         End If
     End Function
@@ -398,7 +398,7 @@ Partial Public Class Form1
             vbCrLf & "   2.  Click on the painted line where vehicles cross it, so Race Studio's cursor moves there." &
             vbCrLf & "   3.  Make sure GPS Latitude and GPS Longitude can be seen in the channel list on the left (scroll the list if you need to)." &
             vbCrLf & vbCrLf & "TalvaLin is watching Race Studio and ticks these off as it sees them:")
-        assistWindow.SetChecks(String.Format("{0}  Looking for Race Studio...", "○"))
+        assistWindow.SetChecks(String.Format("{0}  Looking for Race Studio...", Waiting))
         If SatelliteTiles.AnyAvailable Then
             assistWindow.AddOption("Mark it on the satellite map instead", AddressOf AssistShowLinePosition)
         End If

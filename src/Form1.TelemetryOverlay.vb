@@ -270,7 +270,7 @@ Partial Public Class Form1
         Dim minW As Integer, maxW As Integer
         OverlayRenderer.WidthLimits(vRect.Width, vRect.Height, settings, telemetryData, minW, maxW)
         ' Layouts other than Strip and Column use a fixed minimum width of 170.
-        telemetryOverlay.MinimumWidth = If(settings.Layout = OverlayLayout.Strip OrElse settings.Layout = OverlayLayout.Column, minW, 170)
+        telemetryOverlay.MinimumWidth = If(settings.Layout = OverlayLayout.Strip OrElse settings.Layout = OverlayLayout.Column, minW, frmTelemetryOverlay.MinWidth)
         ' MaxWidth is never allowed below MinimumWidth.
         telemetryOverlay.MaxWidth = Math.Max(telemetryOverlay.MinimumWidth, maxW)
 

@@ -45,8 +45,7 @@ Partial Public Class Form1
             End If
             ' The start is moved to a key frame, which is searched for on a worker thread.
             ShowVideoStatus("Finding the cut point...", 2000)
-            Dim keepFrom = Await Task.Run(Function() OverlayExporter.KeyframeAtOrBefore(sourcePath, playheadSeconds))
-            trimTo = keepFrom
+            trimTo = Await Task.Run(Function() OverlayExporter.KeyframeAtOrBefore(sourcePath, playheadSeconds))
             ' The search ran without blocking the window, so another video may have been opened
             ' meanwhile.
             If sourcePath <> currentVideoPath Then Return
@@ -76,8 +75,7 @@ Partial Public Class Form1
         ' kept plus a 200 MB margin. A drive that can't be asked doesn't stop the trim.
         Dim drive As DriveInfo
         Try
-            Dim driveName As String = Path.GetPathRoot(Path.GetFullPath(sourcePath))
-            drive = New DriveInfo(driveName)
+            drive = New DriveInfo(Path.GetPathRoot(Path.GetFullPath(sourcePath)))
             If drive.AvailableFreeSpace < keepBytes + &HC800000L Then
                 MessageBox.Show($"There isn't enough free space on {drive.Name}. Trimming needs about {frmTrimConfirm.FormatBytes(keepBytes)} free while it works.",
                                 TrimTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -95,7 +93,7 @@ Partial Public Class Form1
         End Using
         ' Closing or cancelling the dialog ends the trim before anything is changed.
         If answer <> DialogResult.Yes AndAlso answer <> DialogResult.No Then Return
-        Dim keepingEnd As Boolean = (answer = DialogResult.Yes)
+        Dim replaceOriginal As Boolean = (answer = DialogResult.Yes)
         ' The dialog was modal but other code could still have opened a video.
         If sourcePath <> currentVideoPath Then Return
 
@@ -183,7 +181,7 @@ Partial Public Class Form1
         Dim newPath As String = stagedPath
         Dim savedAs As String = Nothing
         Try
-            If keepingEnd Then
+            If replaceOriginal Then
                 ' The player is stopped so it no longer has the original open while that file is
                 ' recycled.
                 mediaPlayer.Stop()

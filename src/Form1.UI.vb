@@ -196,9 +196,9 @@ Partial Public Class Form1
         If pnlSeek.Width > 0 AndAlso pnlSeek.Height > 0 Then
             ' The lap tick strip takes the bottom 9 px and the slider gets the rest, but never
             ' less than 10. Example: a 30 px panel gives a 21 px slider with ticks at y = 21.
-            Dim stripHeight As Integer = Math.Max(10, pnlSeek.Height - 9)
-            tbarVidPos.SetBounds(0, 0, pnlSeek.Width, stripHeight)
-            lapTicks.SetBounds(0, stripHeight, pnlSeek.Width, 9)
+            Dim sliderHeight As Integer = Math.Max(10, pnlSeek.Height - LapStripHeight)
+            tbarVidPos.SetBounds(0, 0, pnlSeek.Width, sliderHeight)
+            lapTicks.SetBounds(0, sliderHeight, pnlSeek.Width, LapStripHeight)
         End If
     End Sub
 
@@ -229,7 +229,7 @@ Partial Public Class Form1
 
         ' Leading edge: seek immediately for a responsive click-to-seek, then
         ' coalesce repeats (view-locked seeks are expensive) via a throttle window.
-        If Environment.TickCount - lastSeekTick >= 120 Then
+        If Environment.TickCount - lastSeekTick >= MinSeekGapMs Then
             PerformPendingSeek()
             Return
         End If
@@ -246,7 +246,7 @@ Partial Public Class Form1
                                                seekTimer.Stop()
                                                Return
                                            End If
-                                           If Environment.TickCount - lastSeekTick >= 120 Then
+                                           If Environment.TickCount - lastSeekTick >= MinSeekGapMs Then
                                                PerformPendingSeek()
                                                seekTimer.Stop()
                                            End If
@@ -310,10 +310,7 @@ Partial Public Class Form1
         RequestSeek(newPos)
     End Sub
 
-    ''' <summary>
-    ''' Despite the name, this runs on double-click.
-    ''' </summary>
-    Private Sub lblStatus_Click(sender As Object, e As EventArgs) Handles lblStatus.DoubleClick
+    Private Sub lblStatus_DoubleClick(sender As Object, e As EventArgs) Handles lblStatus.DoubleClick
         ShowOcrInspector()
     End Sub
 

@@ -117,7 +117,7 @@ Partial Public Class Form1
     End Sub
 
     ' The player's position in seconds of the video, which the export dialog offsets itself.
-    Private Function GetSyncedVideoPositionSeconds() As Double
+    Private Function GetVideoPositionSeconds() As Double
         If mediaPlayer Is Nothing OrElse mediaPlayer.Length <= 0 Then Return 0
         Return mediaPlayer.Time / 1000.0
     End Function
