@@ -47,9 +47,9 @@ Friend Module OverlayBars
             ' For three axes the column length is 3*34+4 = 106, and for two it is 72. The strip
             ' uses 140 for one axis and 150 otherwise. n is capped at 3, the same cap
             ' DrawExtrasBlock uses.
-            b.Add(("EXTRAS", CSng(If(vertical,
+            b.Add(("EXTRAS", If(vertical,
                 If(n = 1, CSng(68), CSng(n * 34 + 4)),
-                If(n = 1, CSng(140), CSng(150))))))
+                If(n = 1, CSng(140), CSng(150)))))
         End If
         If Not vertical AndAlso OverlayRenderer.WantsPedals(data, style) Then b.Add(("PEDALS", CSng(190)))
         If style.ShowGCircle Then b.Add(("G", If(vertical, CSng(166), CSng(180))))
@@ -116,7 +116,7 @@ Friend Module OverlayBars
                 ' The separator sits at the midpoint of the gap between the end of block i and the
                 ' start of block i+1.
                 Dim x As Single = (offsets(i) + layout(i).Item2 + offsets(i + 1)) / 2
-                g.DrawLine(ln, x, MinGap, x, 114)
+                g.DrawLine(ln, x, 18, x, 114)
             Next
         End Using
     End Sub
@@ -127,16 +127,16 @@ Friend Module OverlayBars
         OverlayDashes.DrawDashPanel(g, canvas, style, Color.FromArgb(70, 85, 105))
         Dim layout = Blocks(style, data, True)
         Dim offsets = Starts(layout, canvas.Height, ColumnPad)
-        ' The column blocks start at x = 14 (StripTop) and are 28 narrower than the canvas,
+        ' The column blocks start at x = 14 and are 28 narrower than the canvas,
         ' leaving 14 on each side. A 240 canvas gives blocks 212 wide.
         Dim w As Integer = canvas.Width - 28
         For i As Integer = 0 To layout.Count - 1
-            DrawBlock(g, layout(i).Item1, New RectangleF(StripTop, offsets(i), CSng(w), layout(i).Item2), True, data, t, sample, style)
+            DrawBlock(g, layout(i).Item1, New RectangleF(14, offsets(i), CSng(w), layout(i).Item2), True, data, t, sample, style)
         Next
         Using ln As New Pen(OverlayDashes.LineColor, 1)
             For i As Integer = 0 To layout.Count - 2
                 Dim y As Single = (offsets(i) + layout(i).Item2 + offsets(i + 1)) / 2
-                g.DrawLine(ln, MinGap, y, CSng(canvas.Width - ColumnPad - 4), y)
+                g.DrawLine(ln, 18, y, CSng(canvas.Width - ColumnPad - 4), y)
             Next
         End Using
     End Sub
@@ -145,7 +145,7 @@ Friend Module OverlayBars
     Friend Sub DrawNotice(g As Graphics, canvas As Size, notice As String)
         ' The pill is the text width plus 14. Since the text starts at r.X + 7, this leaves 7 px
         ' of padding on each side.
-        Dim w As Single = OverlayRenderer.MeasureText(g, notice, 11, FontStyle.Italic, "Segoe UI") + StripTop
+        Dim w As Single = OverlayRenderer.MeasureText(g, notice, 11, FontStyle.Italic, "Segoe UI") + 14
         Dim r As New RectangleF(8, canvas.Height - 26, w, 19)
         Using p As GraphicsPath = OverlayRenderer.RoundedRect(r, 6)
             Using b As New SolidBrush(Color.FromArgb(225, 4, 6, 9))
@@ -209,7 +209,7 @@ Friend Module OverlayBars
             OverlayRenderer.Text(g, rpmText, 24, FontStyle.Bold, OverlayRenderer.Accent, 0, r.Y + 32, r.Right, OverlayDashes.Face())
         Else
             Caption(g, "RPM", r.X, r.Y + 2, s)
-            OverlayDashes.DrawRpmBar(g, r.X, r.Y + MinGap, r.Width, 20, rpm, OverlayDashes.RpmTop(data), StripPad, 2)
+            OverlayDashes.DrawRpmBar(g, r.X, r.Y + 18, r.Width, 20, rpm, OverlayDashes.RpmTop(data), 16, 2)
             OverlayDashes.DrawFitted(g, rpmText, 50, FontStyle.Bold, OverlayRenderer.Accent, r.X - 2, r.Y + 42, r.Width)
         End If
     End Sub
@@ -217,7 +217,7 @@ Friend Module OverlayBars
     Private Sub DrawSpeedBlock(g As Graphics, r As RectangleF, data As TelemetryData, t As Double,
                                sample As TelemetrySample?, style As OverlaySettings, s As Single)
         Caption(g, If(style.UseMph, "SPEED  mph", "SPEED  km/h"), r.X, r.Y + 2, s)
-        OverlayDashes.DrawFitted(g, OverlayDashes.SpeedText(sample, style.UseMph), 60, FontStyle.Bold, Color.White, r.X - 2, r.Y + StripTop, r.Width)
+        OverlayDashes.DrawFitted(g, OverlayDashes.SpeedText(sample, style.UseMph), 60, FontStyle.Bold, Color.White, r.X - 2, r.Y + 14, r.Width)
         ' The min/max range is drawn only when a sample exists.
         If style.ShowMinMax AndAlso sample.HasValue Then
             OverlayRenderer.DrawSpeedRange(g, data, t, style.UseMph, r.Right, r.Bottom - 3 - 20 * s,
@@ -229,7 +229,7 @@ Friend Module OverlayBars
         Caption(g, "GEAR", r.X, r.Y + 2, s)
         Dim gearText As String = OverlayDashes.GearText(sample)
         OverlayRenderer.Text(g, gearText, 72, FontStyle.Bold, Color.White,
-            OverlayDashes.CentreX(g, gearText, 72, FontStyle.Bold, r.X, r.Width), r.Y + StripTop, Single.NaN,
+            OverlayDashes.CentreX(g, gearText, 72, FontStyle.Bold, r.X, r.Width), r.Y + 14, Single.NaN,
             OverlayDashes.Face())
     End Sub
 
@@ -239,7 +239,7 @@ Friend Module OverlayBars
         ' RotateTransform turns positive angles clockwise, and the readout labels those R. With no
         ' sample the wheel sits at 0.
         Dim angle As Double = If(sample.HasValue, sample.Value.Steering * data.SteeringSign, 0)
-        Dim labelSize As Single = StripTop * s
+        Dim labelSize As Single = 14 * s
         ' The radius is at most 27 and shrinks to fit the width and the height left after the
         ' caption and readout. For a 96x104 strip block at s = 1.18, labelSize is 16.52 and the
         ' height limit is (104 - 30 - 19.82) / 2 ≈ 27.1, so the radius is 27.
@@ -274,7 +274,7 @@ Friend Module OverlayBars
         Dim kind As String = "", cur As String = "", last As String = "", bestLab As String = "", best As String = ""
         OverlayDashes.LapStrings(data, t, sample.HasValue, kind, cur, last, best, bestLab)
         Caption(g, kind, r.X, r.Y + 2, s)
-        OverlayDashes.DrawFitted(g, cur, 46, FontStyle.Bold, Color.White, r.X - 1, r.Y + StripTop, r.Width)
+        OverlayDashes.DrawFitted(g, cur, 46, FontStyle.Bold, Color.White, r.X - 1, r.Y + 14, r.Width)
         ' Last and Best sit on one line, each column's label above its value.
         Dim boxH As Single = 20 * s
         ' The LAST/BEST row is pinned to the bottom. At s = 1.18, boxH is 23.6 and the labels
@@ -318,7 +318,7 @@ Friend Module OverlayBars
             Caption(g, ped.Item1, r.X, y, s)
             OverlayRenderer.Text(g, If(sample.HasValue, CInt(v * 100) & "%", "--"), 13 * s, FontStyle.Bold, Color.White,
                 0, y - 2, r.Right, OverlayDashes.Face())
-            Dim bar As New RectangleF(r.X, y + capS, r.Width, StripTop)
+            Dim bar As New RectangleF(r.X, y + capS, r.Width, 14)
             Using trackBrush As New SolidBrush(Color.FromArgb(70, 120, 140, 160))
                 g.FillRectangle(trackBrush, bar)
             End Using

@@ -50,7 +50,7 @@ Friend Module OverlayDashes
     End Function
 
     Friend Function DeltaColor(delta As Double?) As Color
-        If delta Is Nothing Then Return Color.FromArgb(150, 165, 180)
+        If delta Is Nothing Then Return OverlayRenderer.Caption
         Return If(delta.Value > 0.004, Red, If(delta.Value < -0.004, Green, Color.White))
     End Function
 

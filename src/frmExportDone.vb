@@ -40,7 +40,7 @@ Public Class frmExportDone
         AutoScaleMode = AutoScaleMode.Dpi
         ClientSize = New Size(560, 400)
 
-        Dim gold As Color = Color.FromArgb(167, 183, 198)
+        Dim muted As Color = Color.FromArgb(167, 183, 198)
         Dim accent As Color = Color.FromArgb(245, 158, 11)
         ' Labels wrap to the window width; 512 here is the content width for the
         ' (unscaled) design size above: 560 less the 24-pixel margins.
@@ -68,7 +68,7 @@ Public Class frmExportDone
             .Location = New Point(24, 50)}
         Dim lblFolder As New Label() With {
             .Text = IO.Path.GetDirectoryName(path),
-            .Font = New Font("Segoe UI", 9), .ForeColor = gold,
+            .Font = New Font("Segoe UI", 9), .ForeColor = muted,
             .MaximumSize = textWidth, .AutoSize = True}
 
         Dim btnPlay As Button = MakeButton("Play it", 110, True)
@@ -92,7 +92,7 @@ Public Class frmExportDone
             tipText &= " At " & frmTrimConfirm.FormatBytes(fileSize) & " it's too big for most email, but chat apps usually take it."
         End If
         Dim lblCopyTip As New Label() With {
-            .Text = tipText, .Font = New Font("Segoe UI", 9), .ForeColor = gold,
+            .Text = tipText, .Font = New Font("Segoe UI", 9), .ForeColor = muted,
             .MaximumSize = New Size(350, 0), .AutoSize = True}
 
         Dim btnYouTube As Button = MakeButton("YouTube", 110, False)
@@ -107,7 +107,7 @@ Public Class frmExportDone
         ' The upload explanation wraps at the full content width.
         Dim lblUpload As New Label() With {
             .Text = "Upload it and send a link instead: best for big files, and easy to watch on a phone. This opens the site in your browser and shows the video in Explorer, ready to drag in.",
-            .Font = New Font("Segoe UI", 9), .ForeColor = gold,
+            .Font = New Font("Segoe UI", 9), .ForeColor = muted,
             .MaximumSize = textWidth, .AutoSize = True}
 
         lblStatus = New Label() With {
@@ -207,7 +207,7 @@ Public Class frmExportDone
     Private Sub ShowInExplorer()
         LetOthersInFront()
         Try
-            ' will open explorer with the file selected; elsewhere the file's folder opens
+            ' On Windows, Explorer opens with the file selected; elsewhere the file's folder opens
             If Environment.OSVersion.Platform = PlatformID.Win32NT Then
                 Process.Start("explorer.exe", $"/select,""{videoPath}""")
             Else

@@ -301,8 +301,7 @@ Public Class frmExportRange
             Sub(lbl As Label)
                 ' Height is the wrapped text height plus half the gap. With a 402-wide note at 144
                 ' DPI the gap is 12, so 6 is added.
-                Dim h = If(lbl.Text = "", 0, TextRenderer.MeasureText(lbl.Text, lbl.Font, New Size(lbl.Width, Integer.MaxValue), TextFormatFlags.WordBreak).Height + gap \ 2)
-                lbl.Height = h
+                lbl.Height = If(lbl.Text = "", 0, TextRenderer.MeasureText(lbl.Text, lbl.Font, New Size(lbl.Width, Integer.MaxValue), TextFormatFlags.WordBreak).Height + gap \ 2)
             End Sub
         fitLabel(lblFastCopyNote)
         fitLabel(lblTrial)

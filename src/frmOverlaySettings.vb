@@ -35,9 +35,9 @@ Public Class frmOverlaySettings
 
         Dim title As New Label With {.Text = "Overlay settings", .Font = New Font("Segoe UI", 15, FontStyle.Bold),
             .Location = New Point(24, 8), .Size = New Size(412, 32)}
-        Dim lblIndent As New Label With {.Text = "Speed units", .Location = New Point(24, 217), .AutoSize = True}
+        Dim lblUnits As New Label With {.Text = "Speed units", .Location = New Point(24, 217), .AutoSize = True}
         Dim lblShow As New Label With {.Text = "Show", .Location = New Point(24, 256), .Size = New Size(412, 22)}
-        For Each L As Label In {lblOpacity, lblSize, lblShow, lblIndent}
+        For Each L As Label In {lblOpacity, lblSize, lblShow, lblUnits}
             L.Font = New Font("Segoe UI", 10) : L.ForeColor = Color.FromArgb(167, 183, 198)
         Next
         For Each C In {chkG, chkMap, chkLaps, chkPedals, chkSteer, chkExtras, chkFelt, chkDelta, chkMinMax, chkGear, rbKmh, rbMph}
@@ -58,7 +58,7 @@ Public Class frmOverlaySettings
         Dim lblLayout As New Label With {.Text = "Layout", .Location = New Point(24, 48), .AutoSize = True, .Font = New Font("Segoe UI", 10), .ForeColor = Color.FromArgb(167, 183, 198)}
         cmbLayout.Font = New Font("Segoe UI", 10)
         cmbLayout.Items.AddRange(New Object() {"Clean and easy", "Sprint dash", "Pro dash", "Wide strip", "Side column"})
-        For Each C As Control In {lblOpacity, trkOpacity, lblSize, trkSize, lblIndent, rbKmh, rbMph, lblShow, chkG, chkMap, chkLaps, chkPedals, chkSteer, chkExtras, chkFelt, chkDelta, chkMinMax, btnReference}
+        For Each C As Control In {lblOpacity, trkOpacity, lblSize, trkSize, lblUnits, rbKmh, rbMph, lblShow, chkG, chkMap, chkLaps, chkPedals, chkSteer, chkExtras, chkFelt, chkDelta, chkMinMax, btnReference}
             C.Top += 64
         Next
         chkDelta.Top += 26 : btnReference.Top += 26
@@ -81,7 +81,7 @@ Public Class frmOverlaySettings
                                  End Sub
         AcceptButton = ok : CancelButton = cancel
         Controls.AddRange(New Control() {title, lblLayout, cmbLayout, chkDelta, btnReference, lblOpacity, trkOpacity, lblSize, trkSize,
-                                         lblIndent, rbKmh, rbMph, lblShow, chkG, chkMap, chkLaps, chkPedals, chkSteer, chkExtras, chkFelt,
+                                         lblUnits, rbKmh, rbMph, lblShow, chkG, chkMap, chkLaps, chkPedals, chkSteer, chkExtras, chkFelt,
                                          chkMinMax, chkGear, btnChannels, lblChan, lblHint, ok, cancel})
         For Each c As Control In Controls
             ' Widens only the controls that are exactly 412 wide at this point, making them 472.
@@ -113,7 +113,7 @@ Public Class frmOverlaySettings
         lblLayout.Top = 52 : cmbLayout.Top = 48
         lblOpacity.Top = 90 : trkOpacity.Top = 112
         lblSize.Top = 154 : trkSize.Top = 176
-        lblIndent.Top = 226 : rbKmh.Top = 222 : rbMph.Top = 222
+        lblUnits.Top = 226 : rbKmh.Top = 222 : rbMph.Top = 222
         lblShow.Top = 266
         ' Two columns of settings: visual on the left, data readouts on the right.
         Dim leftC As CheckBox() = {chkG, chkMap, chkLaps, chkPedals, chkSteer}
