@@ -1,5 +1,5 @@
 ''' <summary>A channel available in a session, as listed by
-''' <see cref="TelemetryReader.ListChannels"/>.</summary>
+''' <see cref="XrkReader.ListChannels"/>.</summary>
 Public Class ChannelInfo
     Public Property Name As String = ""
     Public Property Units As String = ""

@@ -28,17 +28,17 @@ Public Module LoadedSessionsReader
 
     Public Function Parse(lines As List(Of OcrLine), capture As Bitmap) As List(Of LoadedSession)
         Dim result As New List(Of LoadedSession)
-        Dim loadedMarker = lines.FirstOrDefault(
+        Dim shownChannelsLine = lines.FirstOrDefault(
             Function(l) l.Text.IndexOf("Shown Channels", StringComparison.OrdinalIgnoreCase) >= 0)
         ' Lines at or below the "Shown Channels" marker are ignored. Without the marker, every
         ' line is considered.
-        Dim roundsMarker As Integer = If(loadedMarker Is Nothing, Integer.MaxValue, loadedMarker.Bounds.Top)
+        Dim shownChannelsTop As Integer = If(shownChannelsLine Is Nothing, Integer.MaxValue, shownChannelsLine.Bounds.Top)
 
         ' Anchor the active-icon X-range to the "Sessions Loaded" label in the top bar,
         ' then fall back to the widest lap line only if OCR misses the label.
         Dim sessionsLabel = lines.FirstOrDefault(
             Function(l) l.Text.IndexOf("Sessions Loaded", StringComparison.OrdinalIgnoreCase) >= 0)
-        Dim lapLines = lines.Where(Function(l) l.Bounds.Top < roundsMarker AndAlso LapPattern.IsMatch(l.Text)).ToList()
+        Dim lapLines = lines.Where(Function(l) l.Bounds.Top < shownChannelsTop AndAlso LapPattern.IsMatch(l.Text)).ToList()
         Dim lapXRef As Integer
         If sessionsLabel IsNot Nothing Then
             ' Example: a label spanning x 300 to 420 gives lapXRef 720, which HasActiveIcon uses
@@ -54,7 +54,7 @@ Public Module LoadedSessionsReader
 
         Dim current As LoadedSession = Nothing
         For Each line In lines
-            If line.Bounds.Top >= roundsMarker Then Continue For
+            If line.Bounds.Top >= shownChannelsTop Then Continue For
 
             ' A line that matches both patterns is treated as a header.
             Dim hdr = TryParseHeader(line.Text)

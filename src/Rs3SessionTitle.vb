@@ -66,11 +66,11 @@ Public Class Rs3SessionTitle
         Dim vehicle = parts(parts.Length - 2).Trim()
         ' Track names may contain " - ". For five parts, parts 1 and 2 are rejoined as the track.
         Dim trackparts = parts.Skip(1).Take(parts.Length - 3)
-        Dim trackprime = String.Join(" - ", trackparts).Trim
+        Dim track = String.Join(" - ", trackparts).Trim
 
         Return New Rs3SessionTitle With {
           .VenueType = venue,
-          .Track = trackprime,
+          .Track = track,
           .Vehicle = vehicle,
           .Start = start
       }

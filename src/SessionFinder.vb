@@ -50,9 +50,9 @@ Public Class SessionFinder
             Return settings.DataRoot
         If Not String.IsNullOrWhiteSpace(fallbackRoot) AndAlso IO.Directory.Exists(fallbackRoot) Then _
             Return fallbackRoot
-        Dim second As String = IO.Path.Combine(
+        Dim aimData As String = IO.Path.Combine(
             Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "AIM Data")
-        Return If(IO.Directory.Exists(second), second, "")
+        Return If(IO.Directory.Exists(aimData), aimData, "")
     End Function
 
     Private Const DefaultFolderOrder As String = "4,0"
@@ -257,7 +257,7 @@ Public Class SessionFinder
         ' (date field included). For each candidate date, re-run ResolveFolders
         ' with the candidate's noon start as the "title" so folder matching by
         ' date value works for non-canonical formats like "2025_12_04".
-        Dim expected = If(settings Is Nothing, DefaultFolderOrder.Split(","c).Select(Function(s) Integer.Parse(s)).ToList(), settings.FolderFields)
+        Dim fields = If(settings Is Nothing, DefaultFolderOrder.Split(","c).Select(Function(s) Integer.Parse(s)).ToList(), settings.FolderFields)
         Dim candidatesByPath As New Dictionary(Of String, Candidate)(StringComparer.OrdinalIgnoreCase)
         ' Each start contributes the dates at its widened window's start, its own date and its
         ' widened end. For example, a 23:58 start with a 10 minute length and a 65 minute global
@@ -270,7 +270,7 @@ Public Class SessionFinder
                                                        .Start = d.AddHours(12)}
             foldersVisited = 0
             MaxFolders = 5000
-            For Each c In CollectCandidates(ResolveFolders(root, expected, 0, fakeTitle), fakeTitle)
+            For Each c In CollectCandidates(ResolveFolders(root, fields, 0, fakeTitle), fakeTitle)
                 ' Candidates are keyed by their preferred file path, so the same folder reached
                 ' through several dates' walks is kept once.
                 Dim key = If(c.Xrk <> "", c.Xrk, If(c.Xrz <> "", c.Xrz, c.Csv))

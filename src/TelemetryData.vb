@@ -150,15 +150,15 @@ Public Class TelemetryData
             ' Only a row too short to reach Time is dropped. Other missing or unparseable
             ' channels read as 0 through ParseDouble.
             If parts.Length <= timeCol Then Continue For
-            Dim t2 As New TelemetrySample()
-            t2.Time = ParseDouble(parts, timeCol)
-            t2.Speed = ParseDouble(parts, speedCol)
+            Dim sample As New TelemetrySample()
+            sample.Time = ParseDouble(parts, timeCol)
+            sample.Speed = ParseDouble(parts, speedCol)
             ' CInt rounds half to even, so 7450.5 becomes 7450 and 7451.5 becomes 7452. A
             ' value outside the Integer range throws OverflowException.
-            t2.RPM = CInt(ParseDouble(parts, rpmCol))
-            t2.LatG = ParseDouble(parts, latCol)
-            t2.LonGacc = ParseDouble(parts, lonCol)
-            samples.Add(t2)
+            sample.RPM = CInt(ParseDouble(parts, rpmCol))
+            sample.LatG = ParseDouble(parts, latCol)
+            sample.LonGacc = ParseDouble(parts, lonCol)
+            samples.Add(sample)
         Next
         t.Samples = samples.ToArray()
 

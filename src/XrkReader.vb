@@ -52,7 +52,7 @@ Partial Public NotInheritable Class XrkReader
             End If
 
             Dim xrkDir = IO.Path.Combine(AppContext.BaseDirectory, "xrk")
-            If Not IO.File.Exists(IO.Path.Combine(xrkDir, "MatLabXRK-2022-64-ReleaseU.dll")) Then
+            If Not IO.File.Exists(IO.Path.Combine(xrkDir, XrkNative.DllName)) Then
                 LastError = "AiM reader library not found: " & xrkDir
                 Return False
             End If
@@ -293,7 +293,7 @@ Partial Public NotInheritable Class XrkReader
             End If
 
             ' Every 4th 20 Hz sample, i.e. 5 map points per second.
-            Dim skip = Math.Max(1, 4)
+            Dim skip = 4
             Dim lats As New List(Of Double)
             Dim lons As New List(Of Double)
             For i = mapStartIdx To mapEndIdx Step skip

@@ -126,7 +126,7 @@ Public Class frmChannelPicker
         combo.Items.Add("None")
         newRow.Values.Add("-")
 
-        Dim idx As Integer = If(isRole, 0, 0)
+        Dim idx As Integer = 0
         ' A saved "-" on a role reselects None, which sits at index 1 after Automatic.
         If isRole AndAlso selected = "-" Then idx = 1
 

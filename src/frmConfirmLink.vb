@@ -25,13 +25,13 @@ Public Class frmConfirmLink
         ' The window is 30 pixels taller when the existing-link warning is shown.
         ClientSize = New Size(520, If(existingText = "", 262, 292))
 
-        Dim gold As Color = Color.FromArgb(167, 183, 198)
+        Dim muted As Color = Color.FromArgb(167, 183, 198)
 
         Dim lblQuestion As New Label() With {.Text = "Link this video to the open session?", .Font = New Font("Segoe UI", 15, FontStyle.Bold), .Location = New Point(24, 14), .Size = New Size(472, 32)}
 
-        Dim lblVideoCaption As New Label() With {.Text = "VIDEO", .Font = New Font("Segoe UI", 8.5F, FontStyle.Bold), .ForeColor = gold, .Location = New Point(24, 62), .AutoSize = True}
+        Dim lblVideoCaption As New Label() With {.Text = "VIDEO", .Font = New Font("Segoe UI", 8.5F, FontStyle.Bold), .ForeColor = muted, .Location = New Point(24, 62), .AutoSize = True}
         Dim lblVideo As New Label() With {.Text = videoName, .Font = New Font("Segoe UI", 10.5F), .Location = New Point(24, 80), .Size = New Size(472, 24), .AutoEllipsis = True}
-        Dim lblSessionCaption As New Label() With {.Text = "RACE STUDIO SESSION", .Font = New Font("Segoe UI", 8.5F, FontStyle.Bold), .ForeColor = gold, .Location = New Point(24, 112), .AutoSize = True}
+        Dim lblSessionCaption As New Label() With {.Text = "RACE STUDIO SESSION", .Font = New Font("Segoe UI", 8.5F, FontStyle.Bold), .ForeColor = muted, .Location = New Point(24, 112), .AutoSize = True}
         Dim lblSession As New Label() With {.Text = sessionText, .Font = New Font("Segoe UI", 10.5F), .Location = New Point(24, 130), .Size = New Size(472, 24), .AutoEllipsis = True}
 
         Dim y As Integer = 164
@@ -48,7 +48,7 @@ Public Class frmConfirmLink
             y += 38
         End If
 
-        Dim lblNote As New Label() With {.Text = "Only link them if this video was recorded during that session. Overlays use the linked session's data.", .Font = New Font("Segoe UI", 9), .ForeColor = gold, .Location = New Point(24, y), .Size = New Size(472, 36)}
+        Dim lblNote As New Label() With {.Text = "Only link them if this video was recorded during that session. Overlays use the linked session's data.", .Font = New Font("Segoe UI", 9), .ForeColor = muted, .Location = New Point(24, y), .Size = New Size(472, 36)}
 
         Dim btnLink As Button = MakeButton("Link them", New Point(24, y + 48), 130, False)
         Dim btnChange As Button = MakeButton("Choose a different session...", New Point(166, y + 48), 230, False)
