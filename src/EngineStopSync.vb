@@ -48,11 +48,11 @@ Public NotInheritable Class EngineStopSync
                 End While
                 If j < n AndAlso r(j) < 300.0 AndAlso (t(j) - t(i)) <= 4.0 Then
                     stops.Add(t(j))
-                    Dim deadline As Double = t(j)
+                    Dim stopTime As Double = t(j)
                     i = j + 1
                     ' Samples within 5 s after a stop are skipped so one shutdown isn't recorded
                     ' twice.
-                    While i < n AndAlso t(i) - deadline < 5.0
+                    While i < n AndAlso t(i) - stopTime < 5.0
                         i += 1
                     End While
                     Continue While
@@ -116,7 +116,7 @@ Public NotInheritable Class EngineStopSync
             points.Add(New PitchPoint() With {
                 .Time = startSeconds + (pos + winLen / 2.0) / SampleRate,
                 .Hz = LowHz + peakGi,
-                .Tonal = FitSeconds * Math.Log10(Math.Max(peak, 1.0) / (floorPower + 1.0))})
+                .Tonal = 10.0 * Math.Log10(Math.Max(peak, 1.0) / (floorPower + 1.0))})
             pos += hop
         End While
         Return points
@@ -217,9 +217,9 @@ Public NotInheritable Class EngineStopSync
             For Each stopTime As Double In stops
                 ' This offset puts the run end exactly on the stop. The scan covers ±4 s around it
                 ' in 0.02 s steps, which is 401 offsets.
-                Dim lowOffset As Double = candidateRun.EndTime - stopTime
+                Dim centreOffset As Double = candidateRun.EndTime - stopTime
                 For Each ratio As Double In Ratios
-                    Dim found As Fit = ScanOffsets(pts, rpmT, rpmV, ratio, lowOffset - 4.0, lowOffset + 4.0)
+                    Dim found As Fit = ScanOffsets(pts, rpmT, rpmV, ratio, centreOffset - SearchSeconds, centreOffset + SearchSeconds)
                     If found Is Nothing Then Continue For
                     found.StopSession = stopTime
                     candidates.Add(found)
@@ -246,7 +246,7 @@ Public NotInheritable Class EngineStopSync
         Next
         ' Loss is floored at 0.1 so a near-zero loss can't make the margin explode. With best 1.0
         ' and rival 2.5, the margin is 2.5.
-        Dim margin As Double = rivalLoss / Math.Max(best.Loss, HopSeconds)
+        Dim margin As Double = rivalLoss / Math.Max(best.Loss, 0.1)
         Dim conf As EngineSyncConfidence
         ' A Nothing result here makes FindAsync go on to the next, earlier chunk.
         If best.Loss <= 1.5 AndAlso best.Matched >= 40 AndAlso margin >= 2.0 Then

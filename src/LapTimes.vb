@@ -134,10 +134,10 @@ Public Class DeltaTrace
     ''' the held Reference when there are no per-lap references.</summary>
     Public Function LabelAt(data As TelemetryData, t As Double) As String
         If LapReferences Is Nothing Then Return Reference.Label
-        Dim ctx As Integer, progress As Double
-        If Not data Is Nothing AndAlso data.GetLapAt(t, ctx, progress) AndAlso
-           ctx >= 0 AndAlso ctx < LapReferences.Length AndAlso Not LapReferences(ctx) Is Nothing Then
-            Return LapReferences(ctx).Label
+        Dim lapIndex As Integer, progress As Double
+        If Not data Is Nothing AndAlso data.GetLapAt(t, lapIndex, progress) AndAlso
+           lapIndex >= 0 AndAlso lapIndex < LapReferences.Length AndAlso Not LapReferences(lapIndex) Is Nothing Then
+            Return LapReferences(lapIndex).Label
         End If
         ' Reached when the lap at t has no earlier lap to measure against, such as lap 1 in
         ' progressive mode.
@@ -163,7 +163,7 @@ Public Class DeltaTrace
 
         Dim references(data.LapStarts.Count - 1) As ReferenceLap
         Dim liveBestSeconds As Double = Double.MaxValue
-        Dim cloudReference As ReferenceLap = Nothing
+        Dim bestSoFar As ReferenceLap = Nothing
         Dim liveReference As ReferenceLap = Nothing
         ' references(i) holds the best of laps 1..i-1, so lap 1 gets Nothing and stays NaN, and
         ' the last lap is never a candidate. A faster lap that FromLap rejects leaves
@@ -176,20 +176,19 @@ Public Class DeltaTrace
                     Dim lapReference As ReferenceLap = ReferenceLap.FromLap(data, i - 1, $"BEST ({i - 1})", $"Best lap so far: lap {i - 1}")
                     If Not lapReference Is Nothing Then
                         liveBestSeconds = lapSeconds.Value
-                        cloudReference = lapReference
+                        bestSoFar = lapReference
                         liveReference = lapReference
                     End If
                 End If
             End If
-            references(i) = cloudReference
+            references(i) = bestSoFar
         Next
         If liveReference Is Nothing Then Return Nothing
 
-        Dim deltaValues() As Single = ComputeValues(data, Function(lap) references(lap))
         Return New DeltaTrace With {
             .Reference = liveReference,
             .LapReferences = references,
-            .Values = deltaValues
+            .Values = ComputeValues(data, Function(lap) references(lap))
         }
     End Function
 

@@ -257,9 +257,9 @@ Public NotInheritable Class LineCrossings
     Public Shared Function ValueOnRow(lines As List(Of OcrLine), label As String) As String
         Dim row = lines.FirstOrDefault(Function(l) l.Text.IndexOf(label, StringComparison.OrdinalIgnoreCase) >= 0)
         If row Is Nothing Then Return Nothing
-        Dim onArrivingLine = row.Text.Substring(row.Text.IndexOf(label, StringComparison.OrdinalIgnoreCase) + label.Length)
+        Dim afterLabel = row.Text.Substring(row.Text.IndexOf(label, StringComparison.OrdinalIgnoreCase) + label.Length)
         Dim valueRx = New Regex("\d{1,3}[.,]\d{3,}")
-        If valueRx.IsMatch(onArrivingLine) Then Return onArrivingLine
+        If valueRx.IsMatch(afterLabel) Then Return afterLabel
         ' The OCR may read the label and its value as separate lines; take the value line
         ' at the same height that starts closest to the label's end.
         Dim rowY = row.Bounds.Top + row.Bounds.Height / 2
@@ -322,13 +322,13 @@ Public NotInheritable Class LineCrossings
         Dim latRow = lines.FirstOrDefault(Function(l) l.Text.IndexOf("Latitude", StringComparison.OrdinalIgnoreCase) >= 0)
         Dim lonRow = lines.FirstOrDefault(Function(l) l.Text.IndexOf("Longitude", StringComparison.OrdinalIgnoreCase) >= 0)
         Dim latText = ValueOnRow(lines, "Latitude")
-        Dim langText = ValueOnRow(lines, "Longitude")
-        If latText IsNot Nothing AndAlso langText IsNot Nothing Then
+        Dim lonText = ValueOnRow(lines, "Longitude")
+        If latText IsNot Nothing AndAlso lonText IsNot Nothing Then
             result.RowsSeen = True
             ' ValueOnRow returns Nothing when the label row is missing, so both rows exist here.
             result.RowsBounds = Rectangle.Union(latRow.Bounds, lonRow.Bounds)
             Dim lat As Double, lon As Double
-            Dim distance = ResolveAgainstSession(data, latText, langText, lat, lon)
+            Dim distance = ResolveAgainstSession(data, latText, lonText, lat, lon)
             ' The session time is tried only when no pair could be read at all. A pair farther
             ' than 30 m still returns, with Found False.
             If distance < Double.MaxValue Then

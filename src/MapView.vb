@@ -366,7 +366,7 @@ Public Class MapView
         Dim firstY = CInt(Math.Floor(originWY * acrossTiles))
         Dim lastX = CInt(Math.Floor((originWX + Width / Scale) * acrossTiles))
         Dim lastY = CInt(Math.Floor((originWY + Height / Scale) * acrossTiles))
-        Dim providerDeeper = False
+        Dim levelMissing = False
         Dim noTile As Boolean
 
         ' Each visible tile cell is drawn from the tile at the draw level; where that
@@ -385,14 +385,14 @@ Public Class MapView
                 If exact IsNot Nothing Then
                     g.DrawImage(exact, rect, 0, 0, exact.Width, exact.Height, GraphicsUnit.Pixel, NoSeams)
                 Else
-                    If noTile Then providerDeeper = True
+                    If noTile Then levelMissing = True
                     ' A borrowed tile is drawn into the cell too - only its source square
                     ' is narrower - so it lands on exactly the grid.
                     For borrow = 1 To Math.Min(6, drawLevel)
                         Dim seen = SatelliteTiles.CachedTile(providerNow, drawLevel - borrow,
                                                              xTile >> borrow, yTile >> borrow)
                         If seen IsNot Nothing Then
-                            Dim stand = CSng(seen.Width / CSng(1 << borrow))
+                            Dim stand = seen.Width / CSng(1 << borrow)
                             g.DrawImage(seen, rect,
                                         (xTile And ((1 << borrow) - 1)) * stand,
                                         (yTile And ((1 << borrow) - 1)) * stand,
@@ -404,7 +404,7 @@ Public Class MapView
             Next
         Next
         ' The provider turned out not to have deeper tiles than this - do not ask for them again.
-        If providerDeeper AndAlso drawLevel > 12 AndAlso drawLevel <= tileZoomLimit Then
+        If levelMissing AndAlso drawLevel > 12 AndAlso drawLevel <= tileZoomLimit Then
             tileZoomLimit = drawLevel - 1
             Invalidate()
         End If
@@ -528,8 +528,7 @@ Public Class MapView
     ''' <summary>The imagery providers' attribution - Google publishes who owned the picture
     ''' where (as required by the terms of its tiles); Esri has a static statement.</summary>
     Private Sub DrawAttribution(g As Graphics)
-        Dim line As String = If(providerNow = MapProvider.Google, googleCopyright,
-            "Powered by Esri  |  Esri, Maxar, Earthstar Geographics, and the GIS User Community")
+        Dim line As String = If(providerNow = MapProvider.Google, googleCopyright, SatelliteTiles.EsriAttribution)
         If Not String.IsNullOrWhiteSpace(line) Then
             Using ft As New Font("Segoe UI", 7.5F)
                 Dim textSize = g.MeasureString(line, ft)
@@ -579,17 +578,17 @@ Public Class MapView
     Private Async Sub OnAttributionTimer(sender As Object, e As EventArgs)
         attributionTimer.Stop()
         If providerNow <> MapProvider.Google OrElse Width < 2 OrElse Height < 2 Then Exit Sub
-        Dim rotl As Double = Nothing, rotn As Double = Nothing, rbrl As Double = Nothing, rbrn As Double = Nothing
-        ToLatLon(New Point(0, 0), rotl, rotn)
-        ToLatLon(New Point(Width, Height), rbrl, rbrn)
+        Dim topLat As Double = Nothing, leftLon As Double = Nothing, bottomLat As Double = Nothing, rightLon As Double = Nothing
+        ToLatLon(New Point(0, 0), topLat, leftLon)
+        ToLatLon(New Point(Width, Height), bottomLat, rightLon)
         ' Ask at the tile level the imagery is drawn at.
         Dim detailZoom = CInt(Math.Max(0, Math.Min(tileZoomLimit, Math.Floor(zoomLevel))))
-        Dim ask = $"{detailZoom}|{rotl:F4}|{rotn:F4}|{rbrl:F4}|{rbrn:F4}"
+        Dim ask = $"{detailZoom}|{topLat:F4}|{leftLon:F4}|{bottomLat:F4}|{rightLon:F4}"
         ' A view that is unchanged to 4 decimals at the same level asks nothing again.
         If ask = attributionAsked Then Exit Sub
         attributionAsked = ask
         ' Passes top latitude, bottom latitude, right longitude and left longitude, in that order.
-        Dim answer = Await SatelliteTiles.GoogleAttributionAsync(detailZoom, rotl, rbrl, rbrn, rotn)
+        Dim answer = Await SatelliteTiles.GoogleAttributionAsync(detailZoom, topLat, bottomLat, rightLon, leftLon)
         ' The provider may have changed, or a newer view may have been asked about, during the
         ' await. In either case this answer is dropped.
         If providerNow = MapProvider.Google AndAlso attributionAsked = ask Then

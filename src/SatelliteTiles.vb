@@ -341,9 +341,9 @@ Public NotInheritable Class SatelliteTiles
     ' another status.
     Private Shared Function EsriRejectedKey(status As HttpStatusCode, contentType As String, body As Byte()) As Boolean
         If status = HttpStatusCode.Unauthorized OrElse status = HttpStatusCode.Forbidden Then Return True
-        Const ArcGisDeniedByWaf As HttpStatusCode = CType(498, HttpStatusCode)
-        Const ArcGisForbiddenByWaf As HttpStatusCode = CType(499, HttpStatusCode)
-        If status = ArcGisDeniedByWaf OrElse status = ArcGisForbiddenByWaf Then Return True
+        Const ArcGisInvalidToken As HttpStatusCode = CType(498, HttpStatusCode)
+        Const ArcGisTokenRequired As HttpStatusCode = CType(499, HttpStatusCode)
+        If status = ArcGisInvalidToken OrElse status = ArcGisTokenRequired Then Return True
 
         ' Only short JSON or text bodies are scanned, so image bytes are never decoded as
         ' text. A missing content type skips the scan.
@@ -525,7 +525,7 @@ Public NotInheritable Class SatelliteTiles
         ' The key is captured before the URL is built, so a rejection is reported against the
         ' key this request actually used even if the key changes meanwhile. Google tiles pass
         ' "" and are never checked for rejection.
-        Dim renewingKey As String = If(id.Item1 = MapProvider.Esri, EsriKeyInUse(), "")
+        Dim usedKey As String = If(id.Item1 = MapProvider.Esri, EsriKeyInUse(), "")
         Dim url As String = Await TileUrlAsync(id.Item1, id.Item2, id.Item3, id.Item4)
         Using response As Net.Http.HttpResponseMessage = Await Http.GetAsync(url)
             ' A 404 at zoom 15 or deeper means no imagery there and is cached as missing. At
@@ -538,7 +538,7 @@ Public NotInheritable Class SatelliteTiles
             Dim body As Byte() = Await response.Content.ReadAsByteArrayAsync()
             ' Checked before EnsureSuccessStatusCode so a rejected key is returned instead of
             ' thrown.
-            If renewingKey <> "" AndAlso EsriRejectedKey(response.StatusCode, response.Content.Headers.ContentType?.MediaType, body) Then Return renewingKey
+            If usedKey <> "" AndAlso EsriRejectedKey(response.StatusCode, response.Content.Headers.ContentType?.MediaType, body) Then Return usedKey
             response.EnsureSuccessStatusCode()
             Using ms As New IO.MemoryStream(body)
                 Using img As Image = Image.FromStream(ms)

@@ -7,11 +7,11 @@
 Partial Public Class StartFinishMapPage
     Inherits UserControl
 
+    Private ReadOnly data As TelemetryData
     ''' <summary>
     ''' Nothing when no point is saved yet. OnSizeChanged then centres on the logger's line or on
     ''' the whole track instead.
     ''' </summary>
-    Private ReadOnly data As TelemetryData
     Private ReadOnly existing As StartFinishPoint
 
     Private ReadOnly providerButtons As New Dictionary(Of MapProvider, Button)
@@ -128,11 +128,11 @@ Partial Public Class StartFinishMapPage
         ' without a position
         map.Path = session.Samples.Where(Function(sm, i) i Mod 2 = 0 AndAlso (sm.Lat <> 0 OrElse sm.Lon <> 0)).Select(Function(sm) (sm.Lat, sm.Lon)).ToArray()
         ' The logger's own start/finish line, for guidance only; it is never saved.
-        Dim ax, ay As Double
+        Dim aimLat, aimLon As Double
         ' LapStarts(1) needs at least two entries, which is why the button above has the same
         ' condition.
-        If session.LapStarts.Count > 1 AndAlso LineCrossings.PositionAt(session, session.LapStarts(1), ax, ay) Then
-            map.AimPoint = (ax, ay)
+        If session.LapStarts.Count > 1 AndAlso LineCrossings.PositionAt(session, session.LapStarts(1), aimLat, aimLon) Then
+            map.AimPoint = (aimLat, aimLon)
         End If
 
         ' Pick the preferred imagery source and draw it.
