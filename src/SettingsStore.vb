@@ -100,7 +100,7 @@ Public Module SettingsStore
         ' Values from the file are clamped. An opacity of 0 becomes 0.15, and a SizePercent of 60
         ' becomes 50.
         overlay.Opacity = Math.Max(0.15, Math.Min(1.0, overlay.Opacity))
-        overlay.SizePercent = Math.Max(15.0, Math.Min(50.0, overlay.SizePercent))
+        overlay.SizePercent = Math.Max(OverlaySettings.MinSizePercent, Math.Min(OverlaySettings.MaxSizePercent, overlay.SizePercent))
         ' Migrate each layout's own preset size up onto the shared live width.
         overlay.SetLayoutSize(OverlayLayout.Strip, overlay.StripSizePercent)
         overlay.SetLayoutSize(OverlayLayout.Column, overlay.ColumnSizePercent)

@@ -92,14 +92,14 @@ Public Class frmOcrInspector
             lbl.BackColor = Color.Transparent
         Next
 
-        Dim lblTimingCaption As New Label() With {
+        Dim lblVideoPosCaption As New Label() With {
             .Text = "Video position (s)",
             .ForeColor = Color.FromArgb(167, 183, 198),
             .Font = New Font("Segoe UI", 9, FontStyle.Bold),
             .AutoSize = True,
             .BackColor = Color.Transparent
         }
-        Dim lblStatusCaption As New Label() With {
+        Dim lblLoadedOffsetCaption As New Label() With {
             .Text = "Loaded offset (s)",
             .ForeColor = Color.FromArgb(167, 183, 198),
             .Font = New Font("Segoe UI", 9, FontStyle.Bold),
@@ -174,13 +174,13 @@ Public Class frmOcrInspector
         txtParsedMs.Location = New Point(16, 330)
         txtParsedMs.Size = New Size(120, 28)
 
-        ' New Loaded Offset
-        lblStatusCaption.Location = New Point(155, 305)
+        ' Loaded offset
+        lblLoadedOffsetCaption.Location = New Point(155, 305)
         txtLoadedOffset.Location = New Point(155, 330)
         txtLoadedOffset.Size = New Size(120, 28)
 
-        ' New Video Position
-        lblTimingCaption.Location = New Point(295, 305)
+        ' Video position
+        lblVideoPosCaption.Location = New Point(295, 305)
         txtVideoPos.Location = New Point(295, 330)
         txtVideoPos.Size = New Size(120, 28)
 
@@ -204,9 +204,9 @@ Public Class frmOcrInspector
         pnlRight.Controls.Add(txtMatchedLine)
         pnlRight.Controls.Add(Label6)
         pnlRight.Controls.Add(txtParsedMs)
-        pnlRight.Controls.Add(lblTimingCaption)
+        pnlRight.Controls.Add(lblVideoPosCaption)
         pnlRight.Controls.Add(txtVideoPos)
-        pnlRight.Controls.Add(lblStatusCaption)
+        pnlRight.Controls.Add(lblLoadedOffsetCaption)
         pnlRight.Controls.Add(txtLoadedOffset)
         pnlRight.Controls.Add(Label1)
         pnlRight.Controls.Add(txtOcrMs)
