@@ -14,19 +14,6 @@ Partial Public Class Form1
 
 #Region "Sync assistant"
 
-#Region "Window and state"
-
-    ' How far a session may fall outside the video's recording and still count
-    ' as running during it, since camera and logger clocks rarely agree exactly.
-
-    ' The offsets, in minutes, a logger or camera clock can carry away from the
-    ' computer's own (and so from a recording time read off the camera file).
-
-    ' The window that walks you through the sync and the state as you step
-    ' through it.
-
-#End Region
-
 #Region "Driving the window"
     ' Walking down it one step at a time.
 

@@ -76,34 +76,6 @@ Partial Public Class Form1
 
 #End Region
 
-#Region "Top Buttons"
-
-
-#End Region
-
-#Region "PicBox"
-
-#End Region
-
-#Region "Labels"
-
-#End Region
-
-#Region "Buttons"
-
-#End Region
-
-#Region "Menu"
-
-
-#End Region
-
-#Region "Form controls"
-#End Region
-
-#Region "Video controls"
-#End Region
-
 #Region "OCR Debug"
 
     ''' <summary>Captures the latest OCR attempt for the debug window.</summary>

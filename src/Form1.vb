@@ -15,6 +15,8 @@ Partial Public Class Form1
     Private exportDialog As frmExportRange
     Private Const IndexDays As Integer = 180
     Private indexCancel As CancellationTokenSource
+    ' The window that walks you through the sync and the state as you step
+    ' through it.
     Private assistWindow As frmSyncAssistant
     Private assistVersion As Integer
     Private assistTitle As Rs3SessionTitle
@@ -83,8 +85,12 @@ Partial Public Class Form1
     Private Shared Function SHFileOperation(ByRef op As ShFileOpStruct) As Integer
     End Function
 
+    ' How far a session may fall outside the video's recording and still count
+    ' as running during it, since camera and logger clocks rarely agree exactly.
     Private Shared ReadOnly RecordingSlack As System.TimeSpan = System.TimeSpan.FromMinutes(10)
 
+    ' The offsets, in minutes, a logger or camera clock can carry away from the
+    ' computer's own (and so from a recording time read off the camera file).
     Private Shared ReadOnly TimeZoneShifts As Integer() =
         {-30, 30, -60, 60, -90, 90, -120, 120}
 
