@@ -392,11 +392,11 @@ Public Class MapView
                         Dim seen = SatelliteTiles.CachedTile(providerNow, drawLevel - borrow,
                                                              xTile >> borrow, yTile >> borrow)
                         If seen IsNot Nothing Then
-                            Dim stand = seen.Width / CSng(1 << borrow)
+                            Dim sourceSide = seen.Width / CSng(1 << borrow)
                             g.DrawImage(seen, rect,
-                                        (xTile And ((1 << borrow) - 1)) * stand,
-                                        (yTile And ((1 << borrow) - 1)) * stand,
-                                        stand, stand, GraphicsUnit.Pixel, NoSeams)
+                                        (xTile And ((1 << borrow) - 1)) * sourceSide,
+                                        (yTile And ((1 << borrow) - 1)) * sourceSide,
+                                        sourceSide, sourceSide, GraphicsUnit.Pixel, NoSeams)
                             Exit For
                         End If
                     Next

@@ -282,15 +282,15 @@ Public Class SessionFinder
         ' window start (less slack) can't hold the session.
         Dim archiveCutoff = starts.Min().ToUniversalTime() - slackGlobal
         ' Read the files written closest to the first start first.
-        Dim hotTargetUtc = starts(0).ToUniversalTime()
+        Dim firstStartUtc = starts(0).ToUniversalTime()
         ' Modified holds UTC write times, which is why the window starts are converted with
         ' ToUniversalTime first.
         Dim candidates = candidatesByPath.Values _
             .Where(Function(c) c.Modified >= archiveCutoff.AddHours(-12)) _
-            .OrderBy(Function(c) Math.Abs((c.Modified - hotTargetUtc).TotalHours)) _
+            .OrderBy(Function(c) Math.Abs((c.Modified - firstStartUtc).TotalHours)) _
             .ToList()
         Dim firstStart = starts.Min() - slackGlobal
-        Dim lastSessionStart = starts.Max() + length + slackGlobal
+        Dim spanEnd = starts.Max() + length + slackGlobal
         Dim seen As New List(Of SessionInfo)
         ' Caps actual parses for this call. Cache hits don't consume it.
         Dim readBudget = 120
@@ -304,7 +304,7 @@ Public Class SessionFinder
             If info Is Nothing OrElse info.StartTime = DateTime.MinValue OrElse info.Crossings.Count = 0 Then Continue For
             ' Pre-filter against the span covering all windows. A negative duration is treated as
             ' zero, so such a file only passes if its start lies inside the span.
-            If info.StartTime <= lastSessionStart AndAlso
+            If info.StartTime <= spanEnd AndAlso
                (info.StartTime.AddSeconds(Math.Max(0, info.DurationSeconds))) >= firstStart Then
                 seen.Add(info)
             End If
