@@ -563,7 +563,7 @@ Partial Public Class Form1
         OpenVideoFile("")
     End Sub
 
-    Private Sub picToggleHideControls_click(sender As Object, e As EventArgs) Handles picToggleControls.Click
+    Private Sub picToggleControls_Click(sender As Object, e As EventArgs) Handles picToggleControls.Click
         ToggleControls()
     End Sub
 
