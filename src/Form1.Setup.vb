@@ -435,8 +435,8 @@ Partial Public Class Form1
             Using img As Image = Image.FromStream(stream)
                 ' Resize the image to 24x24.
                 Dim resized As New Bitmap(img, New Size(24, 24))
-                ' One cached Bitmap can be shared by several buttons. All of them are disposed
-                ' together when the form closes.
+                ' One cached Bitmap can be shared by several buttons. They still show it as the
+                ' form closes, so it is left undisposed (see OnFormClosing).
                 iconCache(cacheKey) = resized
                 Return resized
             End Using
