@@ -1,6 +1,7 @@
 /* Stand-in for the five user32.dll window calls that src/RaceStudioWindow.vb makes, which Mono lacks: a
  * Linux shared library over Xlib, reached through dllentry maps in TalvaLin.exe.config. A window
- * handle is an X window id; the top-level windows are the root window's children on $DISPLAY.
+ * handle is an X window id; a top-level window is a child of the root window on $DISPLAY or, where a
+ * window manager frames it, the window with WM_STATE within that child (the ICCCM's client window).
  * EnumWindows calls back for each until the callback returns 0; GetWindowTextW writes the title
  * (_NET_WM_NAME, else WM_NAME) as UTF-16; IsWindowVisible is "mapped and viewable"; IsIconic is
  * WM_STATE's iconic state; GetWindowRect is the window's rectangle on the screen. Mono sends every user32
@@ -29,12 +30,36 @@ static Display *open_display(void) {
     return dpy;
 }
 
+/* The window with WM_STATE at or below w, looked for depth first; 0 where there is none. */
+static Window client_window(Window w, Atom wm_state) {
+    Atom type = None;
+    int format;
+    unsigned long count, after;
+    unsigned char *state = NULL;
+    if (XGetWindowProperty(dpy, w, wm_state, 0, 0, False, AnyPropertyType, &type, &format, &count, &after,
+                           &state) == Success && state) XFree(state);
+    if (type != None) return w;
+    Window root, parent, *children = NULL, found = 0;
+    unsigned int n = 0;
+    if (XQueryTree(dpy, w, &root, &parent, &children, &n))
+        for (unsigned int i = 0; i < n && !found; i++) found = client_window(children[i], wm_state);
+    if (children) XFree(children);
+    return found;
+}
+
 int EnumWindows(enum_proc callback, void *lparam) {
     Window root, parent, *children = NULL, *copy = NULL;
     unsigned int n = 0;
     pthread_mutex_lock(&lock);
     int ok = open_display() && XQueryTree(dpy, DefaultRootWindow(dpy), &root, &parent, &children, &n);
-    if (ok && n && (copy = malloc(n * sizeof(Window)))) memcpy(copy, children, n * sizeof(Window));
+    if (ok && n && (copy = malloc(n * sizeof(Window)))) {
+        Atom wm_state = XInternAtom(dpy, "WM_STATE", False);
+        /* Under a window manager a child of the root is the frame: the application's window is within it. */
+        for (unsigned int i = 0; i < n; i++) {
+            Window client = client_window(children[i], wm_state);
+            copy[i] = client ? client : children[i];
+        }
+    }
     if (children) XFree(children);
     pthread_mutex_unlock(&lock);
     /* Top-most first, as Windows lists them; the callback runs without the lock held. */
