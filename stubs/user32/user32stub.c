@@ -30,7 +30,8 @@ static Display *open_display(void) {
     return dpy;
 }
 
-/* The window with WM_STATE at or below w, looked for depth first; 0 where there is none. */
+/* The window with WM_STATE at or below w, looked for depth first and top-most child first (a frame's
+ * client usually lies above its decorations, so most of them are never walked); 0 where there is none. */
 static Window client_window(Window w, Atom wm_state) {
     Atom type = None;
     int format;
@@ -42,7 +43,7 @@ static Window client_window(Window w, Atom wm_state) {
     Window root, parent, *children = NULL, found = 0;
     unsigned int n = 0;
     if (XQueryTree(dpy, w, &root, &parent, &children, &n))
-        for (unsigned int i = 0; i < n && !found; i++) found = client_window(children[i], wm_state);
+        for (unsigned int i = n; i-- > 0 && !found;) found = client_window(children[i], wm_state);
     if (children) XFree(children);
     return found;
 }
